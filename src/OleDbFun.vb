@@ -502,9 +502,9 @@ Public Class OleDbFun
                 ret = DBNull.Value
                 GetDbRow("DELETE FROM " & TableName & "_" & FieldName & "_Inc", Nothing, Conn, Transaction)
             End If
-        Catch ex As SqlException
+        Catch ex As OleDbException
             ProcStep2 = 1
-            If ex.Number = 208 Then
+            If ex.Errors(0).NativeError = 208 Then
                 '新建Inc记录表
                 Try
                     GetDbVal("CREATE TABLE " & TableName & "_" & FieldName & "_Inc (" & FieldName & " int) ")
@@ -595,9 +595,9 @@ Public Class OleDbFun
                 ret = DBNull.Value
                 GetDbRow("DELETE FROM " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc WHERE " & YearFieldName & "=" & YearVal, Nothing, Conn, Transaction)
             End If
-        Catch ex As SqlException
+        Catch ex As OleDbException
             ProcStep2 = 1
-            If ex.Number = 208 Then
+            If ex.Errors(0).NativeError = 208 Then
                 '新建Inc记录表
                 Try
                     GetDbVal("CREATE TABLE " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc (" & YearFieldName & " smallint," & FieldName & " int) ")

@@ -387,7 +387,7 @@ Public Class StrFun
         Dim ItmAryIdx, FndItmAryIdx As Integer
         Dim CkItmName As String
 
-        Dim ChgFlag As Boolean
+        Dim ChgFlag, PairFlag As Boolean
 
         If Str Is Nothing Then
             Return Str
@@ -405,7 +405,7 @@ Public Class StrFun
         Else
             ColAry = StrSplitTwo(RepValStr, sCol)
             CkItmName = ColAry(0).Trim
-            RepValStr = ColAry(1)
+            RepValStr = ColAry(1) : PairFlag = True
         End If
 
         ChgFlag = False
@@ -424,12 +424,11 @@ Public Class StrFun
                                 Return ColAry(1)
                             End If
                         End If
-                        ' Once a value is written, the pending pair counts as applied and is not
-                        ' appended at the end.
-                        If Not RepValStr Is Nothing Then
+                        ' A plain RepValStr becomes the value of each named item; a pair is
+                        ' applied only to the item it names, below.
+                        If Not RepValStr Is Nothing AndAlso Not PairFlag Then
                             ItmAry(ItmAryIdx) = ColAry(0) & sCol & RepValStr
                             ChgFlag = True
-                            CkItmName = Nothing
                         End If
                     End If
                 Next FndItmAryIdx
@@ -548,7 +547,7 @@ Public Class StrFun
     Public Shared Function StrHeadStr( _
                                   ByVal Str As String, Optional ByRef HandLen As Integer = 0 _
                                 , Optional ByVal StaChar As Char = "0" _
-                                , Optional ByVal EndChar As Char = "9") As Integer
+                                , Optional ByVal EndChar As Char = "9") As String
         Dim KeepStr As String
         Dim HeadStr As Integer
 
@@ -1230,7 +1229,7 @@ Public Class StrFun
                     ElseIf iRowAryIdx = 0 Then
                         Dim sTmpName1 As String
                         For i = 0 To iRowAryCnt - 1
-                            sTmpName1 = sTmpName1 & "." & RowsAry(iRowAryIdx - 1)(CType(RowsAry(iRowAryIdx - 1), DataRow()).Length - 1)
+                            sTmpName1 = sTmpName1 & "." & RowsAry(i)(CType(RowsAry(i), DataRow()).Length - 1)("Code")
                         Next
                         If sTmpName1 <> "" AndAlso ChkRank(sTmpName1.Substring(1), sName) = False Then
                             iRowAryIdx = -1
@@ -1256,7 +1255,7 @@ Public Class StrFun
                         Name.AddRange(RowsAry(i))
                     Next
                 End If
-                OutName = GetNameRank(Name, aryRank(iRankAryIdx), sPos, NameField, 0, 0, OutName, Val, idx)
+                OutName = GetNameRank(Name, If(aryRank(iRankAryIdx).IndexOf("=") >= 0, aryRank1(1), aryRank(iRankAryIdx)), sPos, NameField, 0, 0, OutName, Val, idx)
             End If
         Next iRankAryIdx
 

@@ -111,8 +111,9 @@ Public Class DbFun
         ' An empty string picks the default count column name; Nothing adds no count column.
         If iChildFieldName IsNot Nothing AndAlso iChildFieldName = "" Then iChildFieldName = "_iChild_" & FieldName
         If iChildFieldName IsNot Nothing AndAlso Not DT.Columns.Contains(iChildFieldName) Then
-            Dim DC As DataColumn = DT.Columns.Add(iChildFieldName, Type.GetType("System.Int32"))
+            Dim DC As New DataColumn(iChildFieldName, Type.GetType("System.Int32"))
             DC.DefaultValue = 0
+            DT.Columns.Add(DC)
         End If
         Dim iRow As Integer, i As Integer
         For iRow = 0 To DT.Rows.Count - 1

@@ -134,7 +134,7 @@ Public Class ParameterCollection
     End Sub
 
     Public Overloads Sub RemoveAt(ByVal index As Integer) Implements IList.RemoveAt
-        List.RemoveAt(index)
+        InnerList.RemoveAt(index)
     End Sub
 
     Public ReadOnly Property SyncRoot() As Object Implements ICollection.SyncRoot
