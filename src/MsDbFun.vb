@@ -197,6 +197,7 @@ Public Class MsDbFun
                 Next
             End If
             GetDbExec = Cmd.ExecuteNonQuery()
+            Cmd.Parameters.Clear()
             Cmd.Dispose()
         End If
         If NewConnFlag Then CloseConn(Conn)
@@ -239,6 +240,7 @@ Public Class MsDbFun
                 Next
             End If
             GetDbVal = Cmd.ExecuteScalar()
+            Cmd.Parameters.Clear()
             Cmd.Dispose()
         End If
         If NewConnFlag Then CloseConn(Conn)
@@ -301,6 +303,7 @@ Public Class MsDbFun
                 Next 'for
             End If
             Cmd.Dispose() : dr.Close()
+            Cmd.Parameters.Clear()
             If NewConnFlag Then CloseConn(Conn)
         End If
     End Function
@@ -343,6 +346,7 @@ Public Class MsDbFun
             End If
             GetDbTable = New DataTable()
             da.Fill(GetDbTable)
+            da.SelectCommand.Parameters.Clear()
         End If
         If NewConnFlag Then CloseConn(Conn)
     End Function
