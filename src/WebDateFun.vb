@@ -44,6 +44,7 @@ Public Class WebDateFun
             n = StrFun.atoi(Month)
         Else
             n = StrFun.GetNumIdx(Month, True, nIdx)
+            If n >= 0 Then n = StrFun.atoi(Month.Substring(n))
         End If
 
         If n <= 0 AndAlso DefMonth > 0 Then n = DefMonth

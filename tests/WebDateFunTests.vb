@@ -40,6 +40,15 @@ Public Class WebDateFunTests
     End Sub
 
     <Fact>
+    Public Sub WorkMonthFromArguments()
+        Assert.Equal(3, WebDateFun.GetWorkMonth("2024/03"))
+        Assert.Equal(5, WebDateFun.GetWorkMonth("113/5"))
+        Assert.Equal(7, WebDateFun.GetWorkMonth("7"))
+        Assert.Equal(6, WebDateFun.GetWorkMonth("12abc", 6))
+        Assert.Equal(Date.Now.Month, WebDateFun.GetWorkMonth(Nothing))
+    End Sub
+
+    <Fact>
     Public Sub SetDateTimeForamtSetsThreadPatterns()
         Dim Old As CultureInfo = Thread.CurrentThread.CurrentCulture
         Try
