@@ -164,6 +164,7 @@ Public Class OleDbFun
                 Next
             End If
             GetDbExec = Cmd.ExecuteNonQuery
+            Cmd.Parameters.Clear()
             Cmd.Dispose()
         End If
         If IsNewConn Then CloseConn(Conn)
@@ -201,6 +202,7 @@ Public Class OleDbFun
                 Next
             End If
             GetDbVal = Cmd.ExecuteScalar
+            Cmd.Parameters.Clear()
             Cmd.Dispose()
         End If
         If IsNewConn Then CloseConn(Conn)
@@ -261,6 +263,7 @@ Public Class OleDbFun
             End If
             Cmd.Dispose()
             rs.Close()
+            Cmd.Parameters.Clear()
         End If
         If IsNewConn Then CloseConn(Conn)
     End Function
@@ -296,6 +299,7 @@ Public Class OleDbFun
             End If
             GetDbTable = New DataTable
             da.Fill(GetDbTable)
+            da.SelectCommand.Parameters.Clear()
         End If
         If IsNewConn Then CloseConn(Conn)
     End Function
