@@ -157,25 +157,11 @@ End Class
 
 ' GetSqlConnStr's console rules, and connections opened on what they find.
 Public Class SqlConnStrTests
-    Implements IDisposable
-
-    Private ReadOnly OldDir As String = Directory.GetCurrentDirectory()
-    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "tf_" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(Path.Combine(Root, "a", "b", "c", "d"))
-        MsDbFun.DefConnStr = Nothing : MsDbFun.DefDBName = Nothing
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.SetCurrentDirectory(OldDir)
-        MsDbFun.DefConnStr = Nothing : MsDbFun.DefDBName = Nothing
-        Directory.Delete(Root, True)
-    End Sub
+    Inherits ConfigFolderTests
 
     <Fact>
     Public Sub WebConfigHereOrAbove()
-        OleDbFunTests.WriteConfig(Path.Combine(Root, "a", "Web.config"), "OleDBConnStr", "Provider=P;Data Source=o;Initial Catalog=d", "SqlDBConnStr", SqlServerHost.ConnStr)
+        WriteConfig(Path.Combine(Root, "a", "Web.config"), "OleDBConnStr", "Provider=P;Data Source=o;Initial Catalog=d", "SqlDBConnStr", SqlServerHost.ConnStr)
         Directory.SetCurrentDirectory(Path.Combine(Root, "a"))
         Assert.Equal(SqlServerHost.ConnStr, MsDbFun.GetSqlConnStr())
         Directory.SetCurrentDirectory(Path.Combine(Root, "a", "b"))
@@ -185,14 +171,14 @@ Public Class SqlConnStrTests
         Assert.Equal(ConnectionState.Open, Conn.State)
         Assert.True(MsDbFun.CloseConn(Conn))
         Assert.Null(Conn)
-        OleDbFunTests.WriteConfig(Path.Combine(Root, "a", "Web.config"), "OleDBConnStr", "Provider=P;Data Source=o;Initial Catalog=d")
+        WriteConfig(Path.Combine(Root, "a", "Web.config"), "OleDBConnStr", "Provider=P;Data Source=o;Initial Catalog=d")
         Assert.Equal("Provider=P;server=o;database=d", MsDbFun.GetSqlConnStr())
     End Sub
 
     <Fact>
     Public Sub DefConnStrRules()
-        OleDbFunTests.WriteConfig(Path.Combine(Root, "a", "my.config"), "Mine", "server=m;database=x")
-        OleDbFunTests.WriteConfig(Path.Combine(Root, "a", "Web.config"), "Mine", "server=w", "SqlDBConnStr", "server=s")
+        WriteConfig(Path.Combine(Root, "a", "my.config"), "Mine", "server=m;database=x")
+        WriteConfig(Path.Combine(Root, "a", "Web.config"), "Mine", "server=w", "SqlDBConnStr", "server=s")
         Directory.SetCurrentDirectory(Path.Combine(Root, "a"))
         MsDbFun.DefConnStr = "@Mine=my.config"
         Assert.Equal("server=m;database=x", MsDbFun.GetSqlConnStr())

@@ -1,22 +1,27 @@
 Imports System.IO
 Imports Xunit
 
-' OLE DB is not in Mono, so only the connection string rules run here; no OleDbConnection is made.
-Public Class OleDbFunTests
+' A folder tree for config files; the current folder is restored and the connection settings cleared.
+Public MustInherit Class ConfigFolderTests
     Implements IDisposable
 
-    Private ReadOnly OldDir As String = Directory.GetCurrentDirectory()
-    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "tf_" & Guid.NewGuid().ToString("N"))
+    Protected ReadOnly OldDir As String = Directory.GetCurrentDirectory()
+    Protected ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "tf_" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Root, "a", "b", "c", "d"))
-        OleDbFun.DefConnStr = Nothing : OleDbFun.DefDBName = Nothing
+        ClearSettings()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.SetCurrentDirectory(OldDir)
-        OleDbFun.DefConnStr = Nothing : OleDbFun.DefDBName = Nothing
         Directory.Delete(Root, True)
+        ClearSettings()
+    End Sub
+
+    Private Shared Sub ClearSettings()
+        OleDbFun.DefConnStr = Nothing : OleDbFun.DefDBName = Nothing
+        MsDbFun.DefConnStr = Nothing : MsDbFun.DefDBName = Nothing
     End Sub
 
     Friend Shared Sub WriteConfig(FileName As String, ParamArray KeyValues() As String)
@@ -26,6 +31,11 @@ Public Class OleDbFunTests
         Next
         File.WriteAllText(FileName, S & "</appSettings></configuration>")
     End Sub
+End Class
+
+' OLE DB is not in Mono, so only the connection string rules run here; no OleDbConnection is made.
+Public Class OleDbFunTests
+    Inherits ConfigFolderTests
 
     <Fact>
     Public Sub GetOleConnStrReadsWebConfig()
