@@ -61,8 +61,12 @@ Public Class JobPage
         Return DDL
     End Function
 
-    Public Sub Ids()
-        Out(CodeGrid().Items(1).Controls(0).Controls(0).UniqueID)
+    ' Each grid row's list: item count, selected value and text.
+    Private Sub OutGrid(Grid As DataGrid)
+        For Each Item As DataGridItem In Grid.Items
+            Dim DDL As DropDownList = Item.Controls(0).Controls(0)
+            Out(DDL.Items.Count, DDL.SelectedValue, If(DDL.SelectedItem Is Nothing, "", DDL.SelectedItem.Text))
+        Next
     End Sub
 
     Public Sub Msg()
@@ -99,10 +103,7 @@ Public Class JobPage
     Public Sub GridRows()
         Dim Grid As DataGrid = CodeGrid()
         Out(WebDDListFun.SetGridDDListRow(Grid) Is Nothing)
-        For Each Item As DataGridItem In Grid.Items
-            Dim DDL As DropDownList = Item.Controls(0).Controls(0)
-            Out(DDL.Items.Count, DDL.SelectedValue, DDL.SelectedItem.Text)
-        Next
+        OutGrid(Grid)
     End Sub
 
     Public Sub Posted()
@@ -116,10 +117,7 @@ Public Class JobPage
         Out(WebDDListFun.GetCtrlRequest(D4), WebDDListFun.GetDDListTextRequest(D2), WebDDListFun.GetDDListTextRequest(D3) Is Nothing)
         Dim Grid As DataGrid = CodeGrid()
         WebDDListFun.BindGridDDList(Grid)
-        For Each Item As DataGridItem In Grid.Items
-            Dim DDL As DropDownList = Item.Controls(0).Controls(0)
-            Out(DDL.Items.Count, DDL.SelectedValue, If(DDL.SelectedItem Is Nothing, "", DDL.SelectedItem.Text))
-        Next
+        OutGrid(Grid)
     End Sub
 
     Public Sub SessionDates()
