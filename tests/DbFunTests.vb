@@ -40,6 +40,23 @@ Public Class DbFunTests
     End Sub
 
     <Fact>
+    Public Sub ParameterCollectionObjectMembersUseEntries()
+        Dim P As DbClass.ParameterCollection = Params()
+        Dim Name As SqlParameter = P("@Name"), Other As New SqlParameter("@id", 1)
+        Assert.True(P.Contains(Name))
+        Assert.Equal(1, P.IndexOf(Name))
+        Assert.False(P.Contains(Other))
+        Assert.Equal(-1, P.IndexOf(Other))
+        P.Insert(0, New SqlParameter("@Z", 2))
+        Assert.Equal(0, P.IndexOf("@z"))
+        P.Remove(P("@Id"))
+        Assert.Equal(2, P.Count)
+        Dim Ary(1) As SqlParameter
+        P.CopyTo(Ary, 0)
+        Assert.Equal({"@Z", "@Name"}, Ary.Select(Function(x) x.ParameterName).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub AddTopRowDTInsertsFirstRow()
         Dim DT As New DataTable
         DT.Columns.Add("Id", GetType(Integer)) : DT.Columns.Add("Name")

@@ -89,19 +89,19 @@ Public Class ParameterCollection
     ''' The Object overloads compare the entries themselves, not their names.
     ''' </summary>
     Public Function Contains(ByVal value As Object) As Boolean Implements IList.Contains
-        Return (List.Contains(value))
+        Return (InnerList.Contains(value))
     End Function
 
     Public Sub CopyTo(ByVal array As Array, ByVal index As Integer) Implements ICollection.CopyTo
-        List.CopyTo(array, index)
+        InnerList.CopyTo(array, index)
     End Sub
 
     Public Function IndexOf(ByVal value As Object) As Integer Implements IList.IndexOf
-        Return (List.IndexOf(value))
+        Return (InnerList.IndexOf(value))
     End Function
 
     Public Sub Insert(ByVal index As Integer, ByVal value As Object) Implements IList.Insert
-        List.Insert(index, value)
+        InnerList.Insert(index, value)
     End Sub
 
     ''' <summary>
@@ -113,24 +113,24 @@ Public Class ParameterCollection
 
     Public ReadOnly Property IsFixedSize() As Boolean Implements IList.IsFixedSize
         Get
-            Return List.IsFixedSize
+            Return InnerList.IsFixedSize
         End Get
     End Property
 
     Public ReadOnly Property IsReadOnly() As Boolean Implements IList.IsReadOnly
         Get
-            Return List.IsReadOnly
+            Return InnerList.IsReadOnly
         End Get
     End Property
 
     Public ReadOnly Property IsSynchronized() As Boolean Implements ICollection.IsSynchronized
         Get
-            Return List.IsSynchronized
+            Return InnerList.IsSynchronized
         End Get
     End Property
 
     Public Sub Remove(ByVal value As Object) Implements IList.Remove
-        List.Remove(value)
+        InnerList.Remove(value)
     End Sub
 
     Public Overloads Sub RemoveAt(ByVal index As Integer) Implements IList.RemoveAt
@@ -139,7 +139,7 @@ Public Class ParameterCollection
 
     Public ReadOnly Property SyncRoot() As Object Implements ICollection.SyncRoot
         Get
-            Return List.SyncRoot
+            Return InnerList.SyncRoot
         End Get
     End Property
 
