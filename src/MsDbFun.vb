@@ -4,10 +4,11 @@ Imports System.Web
 
 Public Class MsDbFun
 
-    Public Shared LastSQL As String
-    Public Shared LastParams As IDataParameterCollection
-    Public Shared LastConnStr As String
-    Public Shared LastConn As SqlConnection
+    ' The last statement is kept for each thread, so requests running at once keep their own.
+    <ThreadStatic()> Public Shared LastSQL As String
+    <ThreadStatic()> Public Shared LastParams As IDataParameterCollection
+    <ThreadStatic()> Public Shared LastConnStr As String
+    <ThreadStatic()> Public Shared LastConn As SqlConnection
 
     ''' <summary>
     ''' 是否完成所有的SQL执行(在执行To Delete or Update多个表时要一次执行完)
@@ -42,7 +43,7 @@ Public Class MsDbFun
     ''' OleDBConnStr=服务器定义
     ''' </remarks>
     Public Shared Function GetSqlConnStr(Optional ByVal DBConnStr As String = Nothing, Optional ByVal DBName As String = Nothing) As String
-        Dim IsOle As Boolean = False, CfgFile As String, SS() As String, i As Integer
+        Dim IsOle As Boolean = False, CfgFile As String, SS() As String, i As Integer, DefKey As String = DefConnStr
         If DBConnStr = "" Then
             If Not (HttpContext.Current Is Nothing OrElse (DefConnStr <> Nothing AndAlso DefConnStr.IndexOf("=") >= 0)) Then
                 If DefConnStr <> "" Then
@@ -64,15 +65,15 @@ Public Class MsDbFun
                     CfgFile = "Web.config"
                     If DefConnStr <> "" AndAlso DefConnStr.IndexOf("=") >= 0 Then
                         SS = StrFun.StrSplitTwo(DefConnStr, "=", CompareMethod.Text)
-                        DefConnStr = SS(0)
+                        DefKey = SS(0)
                         CfgFile = SS(1)
                     End If
                     For i = 1 To 3
                         If IO.File.Exists(CfgFile) Then Exit For
                         CfgFile = "..\" & CfgFile
                     Next 'for
-                    If DefConnStr <> "" AndAlso DefConnStr.StartsWith("@") Then
-                        DBConnStr = FileFun.GetAppSet(DefConnStr.Substring(1), CfgFile)
+                    If DefKey <> "" AndAlso DefKey.StartsWith("@") Then
+                        DBConnStr = FileFun.GetAppSet(DefKey.Substring(1), CfgFile)
                     End If
                     If DBConnStr = "" Then
                         DBConnStr = FileFun.GetAppSet("SqlDBConnStr", CfgFile)
@@ -125,7 +126,7 @@ Public Class MsDbFun
     ''' <returns>是否成功</returns>
     Public Shared Function RunLastDbExec() As Integer
         If LastSQL <> Nothing Then
-            Return GetDbExec(LastSQL, LastParams, LastConn)
+            Return GetDbExec(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
     End Function
 
@@ -136,7 +137,7 @@ Public Class MsDbFun
     ''' <remarks></remarks>
     Public Shared Function RunLastDbVal() As Object
         If LastSQL <> Nothing Then
-            Return GetDbVal(LastSQL, LastParams, LastConn)
+            Return GetDbVal(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
     End Function
 
@@ -147,7 +148,7 @@ Public Class MsDbFun
     ''' <remarks></remarks>
     Public Shared Function RunLastDbRow() As SortedList
         If LastSQL <> Nothing Then
-            Return GetDbRow(LastSQL, LastParams, LastConn)
+            Return GetDbRow(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
     End Function
 
@@ -158,7 +159,7 @@ Public Class MsDbFun
     ''' <remarks></remarks>
     Public Shared Function RunLastDbTable() As DataTable
         If LastSQL <> Nothing Then
-            Return GetDbTable(LastSQL, LastParams, LastConn)
+            Return GetDbTable(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
     End Function
 
@@ -177,7 +178,7 @@ Public Class MsDbFun
     Public Shared Function GetDbExec(ByVal SQL As String, Optional ByVal Params As IDataParameterCollection = Nothing _
     , Optional ByRef Conn As SqlConnection = Nothing, Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As Integer
-        Dim NewConnFlag As Boolean
+        Dim NewConnFlag As Boolean, Cmd As SqlCommand = Nothing
         LastSQL = SQL : LastParams = Params : LastConn = Conn
         If Conn Is Nothing Then
             Conn = NewConn() : NewConnFlag = True
@@ -185,22 +186,25 @@ Public Class MsDbFun
             NewConnFlag = False
         End If
         LastConnStr = Conn.ConnectionString : WriteLog()
-        If Not DbStopFlag Then
-            If Conn.State <> ConnectionState.Open Then Conn.Open()
-            Dim Cmd As New SqlCommand(SQL, Conn, Transaction), ttm As Integer = CommandTimeout
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
-            If ttm >= 0 Then Cmd.CommandTimeout = ttm
-            If Not Params Is Nothing Then
-                Dim Param As SqlParameter
-                For Each Param In Params
-                    Cmd.Parameters.Add(Param)
-                Next
+        Try
+            If Not DbStopFlag Then
+                If Conn.State <> ConnectionState.Open Then Conn.Open()
+                Cmd = New SqlCommand(SQL, Conn, Transaction) : Dim ttm As Integer = CommandTimeout
+                If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                If ttm >= 0 Then Cmd.CommandTimeout = ttm
+                If Not Params Is Nothing Then
+                    Dim Param As SqlParameter
+                    For Each Param In Params
+                        Cmd.Parameters.Add(Param)
+                    Next
+                End If
+                GetDbExec = Cmd.ExecuteNonQuery()
             End If
-            GetDbExec = Cmd.ExecuteNonQuery()
-            Cmd.Parameters.Clear()
-            Cmd.Dispose()
-        End If
-        If NewConnFlag Then CloseConn(Conn)
+        Finally
+            ' Also on an error: the parameters are freed, and a connection made here is closed.
+            If Cmd IsNot Nothing Then Cmd.Parameters.Clear() : Cmd.Dispose()
+            If NewConnFlag Then CloseConn(Conn)
+        End Try
     End Function
 
     ''' <summary>
@@ -220,7 +224,7 @@ Public Class MsDbFun
     , Optional ByRef Conn As SqlConnection = Nothing _
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As Object
-        Dim NewConnFlag As Boolean
+        Dim NewConnFlag As Boolean, Cmd As SqlCommand = Nothing
         LastSQL = SQL : LastParams = Params : LastConn = Conn
         If Conn Is Nothing Then
             Conn = NewConn() : NewConnFlag = True
@@ -228,22 +232,25 @@ Public Class MsDbFun
             NewConnFlag = False
         End If
         LastConnStr = Conn.ConnectionString : WriteLog()
-        If Not DbStopFlag Then
-            If Conn.State <> ConnectionState.Open Then Conn.Open()
-            Dim Cmd As New SqlCommand(SQL, Conn, Transaction), ttm As Integer = CommandTimeout
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
-            If ttm >= 0 Then Cmd.CommandTimeout = ttm
-            If Not Params Is Nothing Then
-                Dim Param As SqlParameter
-                For Each Param In Params
-                    Cmd.Parameters.Add(Param)
-                Next
+        Try
+            If Not DbStopFlag Then
+                If Conn.State <> ConnectionState.Open Then Conn.Open()
+                Cmd = New SqlCommand(SQL, Conn, Transaction) : Dim ttm As Integer = CommandTimeout
+                If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                If ttm >= 0 Then Cmd.CommandTimeout = ttm
+                If Not Params Is Nothing Then
+                    Dim Param As SqlParameter
+                    For Each Param In Params
+                        Cmd.Parameters.Add(Param)
+                    Next
+                End If
+                GetDbVal = Cmd.ExecuteScalar()
             End If
-            GetDbVal = Cmd.ExecuteScalar()
-            Cmd.Parameters.Clear()
-            Cmd.Dispose()
-        End If
-        If NewConnFlag Then CloseConn(Conn)
+        Finally
+            ' Also on an error: the parameters are freed, and a connection made here is closed.
+            If Cmd IsNot Nothing Then Cmd.Parameters.Clear() : Cmd.Dispose()
+            If NewConnFlag Then CloseConn(Conn)
+        End Try
     End Function
 
     ''' <summary>
@@ -263,7 +270,7 @@ Public Class MsDbFun
     , Optional ByRef Conn As SqlConnection = Nothing _
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As SortedList
-        Dim NewConnFlag As Boolean
+        Dim NewConnFlag As Boolean, Cmd As SqlCommand = Nothing, dr As SqlDataReader = Nothing
         LastSQL = SQL : LastParams = Params : LastConn = Conn
         If SQL = Nothing Then Return Nothing
         If Conn Is Nothing Then
@@ -273,39 +280,44 @@ Public Class MsDbFun
         End If
         LastConnStr = Conn.ConnectionString : WriteLog()
         GetDbRow = New SortedList(New DbClass.IgnoreCaseComparer)
-        If Not DbStopFlag Then
-            If Conn.State <> ConnectionState.Open Then Conn.Open()
-            Dim Cmd As New SqlCommand(SQL, Conn, Transaction), ttm As Integer = CommandTimeout
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
-            If ttm >= 0 Then Cmd.CommandTimeout = ttm
-            If Not Params Is Nothing Then
-                Dim Param As SqlParameter
-                For Each Param In Params
-                    Cmd.Parameters.Add(Param)
-                Next
+        Try
+            If Not DbStopFlag Then
+                If Conn.State <> ConnectionState.Open Then Conn.Open()
+                Cmd = New SqlCommand(SQL, Conn, Transaction) : Dim ttm As Integer = CommandTimeout
+                If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                If ttm >= 0 Then Cmd.CommandTimeout = ttm
+                If Not Params Is Nothing Then
+                    Dim Param As SqlParameter
+                    For Each Param In Params
+                        Cmd.Parameters.Add(Param)
+                    Next
+                End If
+                dr = Cmd.ExecuteReader() : Dim i As Integer
+                ' Of columns whose names differ only in case, the first is kept.
+                If dr.HasRows AndAlso dr.Read() Then
+                    For i = 0 To dr.FieldCount - 1
+                        If dr.GetName(i) = Nothing Then
+                            GetDbRow.Add(i, dr(i))
+                        ElseIf Not GetDbRow.Contains(dr.GetName(i)) Then
+                            GetDbRow.Add(dr.GetName(i), dr(i))
+                        End If
+                    Next 'for
+                Else
+                    For i = 0 To dr.FieldCount - 1
+                        If dr.GetName(i) = Nothing Then
+                            GetDbRow.Add(i, DBNull.Value)
+                        ElseIf Not GetDbRow.Contains(dr.GetName(i)) Then
+                            GetDbRow.Add(dr.GetName(i), DBNull.Value)
+                        End If
+                    Next 'for
+                End If
             End If
-            Dim dr As SqlDataReader = Cmd.ExecuteReader(), i As Integer
-            If dr.HasRows AndAlso dr.Read() Then
-                For i = 0 To dr.FieldCount - 1
-                    If dr.GetName(i) = Nothing Then
-                        GetDbRow.Add(i, dr(i))
-                    Else
-                        GetDbRow.Add(dr.GetName(i), dr(i))
-                    End If
-                Next 'for
-            Else
-                For i = 0 To dr.FieldCount - 1
-                    If dr.GetName(i) = Nothing Then
-                        GetDbRow.Add(i, DBNull.Value)
-                    Else
-                        GetDbRow.Add(dr.GetName(i), DBNull.Value)
-                    End If
-                Next 'for
-            End If
-            Cmd.Dispose() : dr.Close()
-            Cmd.Parameters.Clear()
+        Finally
+            ' Also on an error: the reader and the parameters are freed, and a connection made here is closed.
+            If dr IsNot Nothing Then dr.Close()
+            If Cmd IsNot Nothing Then Cmd.Dispose() : Cmd.Parameters.Clear()
             If NewConnFlag Then CloseConn(Conn)
-        End If
+        End Try
     End Function
 
     ''' <summary>
@@ -325,7 +337,7 @@ Public Class MsDbFun
     , Optional ByRef Conn As SqlConnection = Nothing _
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As DataTable
-        Dim NewConnFlag As Boolean
+        Dim NewConnFlag As Boolean, da As SqlDataAdapter = Nothing
         LastSQL = SQL : LastParams = Params : LastConn = Conn
         If Conn Is Nothing Then
             Conn = NewConn() : NewConnFlag = True
@@ -333,22 +345,26 @@ Public Class MsDbFun
             NewConnFlag = False
         End If
         LastConnStr = Conn.ConnectionString : WriteLog()
-        If Not DbStopFlag Then
-            Dim da As New SqlDataAdapter(SQL, Conn), ttm As Integer = CommandTimeout
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
-            If ttm >= 0 Then da.SelectCommand.CommandTimeout = ttm
-            da.SelectCommand.Transaction = Transaction
-            If Not Params Is Nothing Then
-                Dim Param As SqlParameter
-                For Each Param In Params
-                    da.SelectCommand.Parameters.Add(Param)
-                Next
+        Try
+            If Not DbStopFlag Then
+                da = New SqlDataAdapter(SQL, Conn) : Dim ttm As Integer = CommandTimeout
+                If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                If ttm >= 0 Then da.SelectCommand.CommandTimeout = ttm
+                da.SelectCommand.Transaction = Transaction
+                If Not Params Is Nothing Then
+                    Dim Param As SqlParameter
+                    For Each Param In Params
+                        da.SelectCommand.Parameters.Add(Param)
+                    Next
+                End If
+                GetDbTable = New DataTable()
+                da.Fill(GetDbTable)
             End If
-            GetDbTable = New DataTable()
-            da.Fill(GetDbTable)
-            da.SelectCommand.Parameters.Clear()
-        End If
-        If NewConnFlag Then CloseConn(Conn)
+        Finally
+            ' Also on an error: the parameters are freed, and a connection made here is closed.
+            If da IsNot Nothing Then da.SelectCommand.Parameters.Clear()
+            If NewConnFlag Then CloseConn(Conn)
+        End Try
     End Function
 
     ''' <summary>
@@ -370,28 +386,33 @@ Public Class MsDbFun
     , Optional ByVal CommandTimeout As Integer = -1) As Integer
         '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
         Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout
-        If ttm = -2 Then
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        ' -2 reads the connection's string once the connection is known; a new one is read below.
+        If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
             ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Transaction IsNot Nothing Then Cmd.Transaction = Transaction
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn()
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If ttm < 0 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = True
         Else
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = False
         End If
-        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = Cmd.Connection : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
-        If Not DbStopFlag Then
-            If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
-            Dim Rtn As Integer = Cmd.ExecuteNonQuery() : Cmd.Dispose()
+        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = If(NewConnFlag, Nothing, Cmd.Connection) : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
+        Try
+            If Not DbStopFlag Then
+                If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
+                Dim Rtn As Integer = Cmd.ExecuteNonQuery() : Cmd.Dispose()
+                GetDbExec = Rtn
+            End If
+        Finally
+            ' Also on an error, a connection made here is closed.
             If NewConnFlag Then CloseConn(Cmd.Connection)
-            GetDbExec = Rtn
-        End If
+        End Try
     End Function
 
     ''' <summary>
@@ -413,28 +434,33 @@ Public Class MsDbFun
     , Optional ByVal CommandTimeout As Integer = -1) As Object
         '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
         Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout
-        If ttm = -2 Then
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        ' -2 reads the connection's string once the connection is known; a new one is read below.
+        If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
             ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Transaction IsNot Nothing Then Cmd.Transaction = Transaction
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn()
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If ttm < 0 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = True
         Else
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = False
         End If
-        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = Cmd.Connection : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
-        If Not DbStopFlag Then
-            If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
-            Dim Rtn As Object = Cmd.ExecuteScalar() : Cmd.Dispose()
+        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = If(NewConnFlag, Nothing, Cmd.Connection) : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
+        Try
+            If Not DbStopFlag Then
+                If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
+                Dim Rtn As Object = Cmd.ExecuteScalar() : Cmd.Dispose()
+                GetDbVal = Rtn
+            End If
+        Finally
+            ' Also on an error, a connection made here is closed.
             If NewConnFlag Then CloseConn(Cmd.Connection)
-            GetDbVal = Rtn
-        End If
+        End Try
     End Function
 
     ''' <summary>
@@ -456,47 +482,54 @@ Public Class MsDbFun
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As SortedList
         '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
-        Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout
-        If ttm = -2 Then
+        Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout, dr As SqlDataReader = Nothing
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        ' -2 reads the connection's string once the connection is known; a new one is read below.
+        If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
             ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Transaction IsNot Nothing Then Cmd.Transaction = Transaction
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn()
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If ttm < 0 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = True
         Else
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = False
         End If
-        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = Cmd.Connection : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
+        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = If(NewConnFlag, Nothing, Cmd.Connection) : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
         GetDbRow = New SortedList(New DbClass.IgnoreCaseComparer)
-        If Not DbStopFlag Then
-            If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
-            Dim dr As SqlDataReader = Cmd.ExecuteReader(), i As Integer
-            If dr.HasRows AndAlso dr.Read() Then
-                For i = 0 To dr.FieldCount - 1
-                    If dr.GetName(i) = Nothing Then
-                        GetDbRow.Add(i, dr(i))
-                    Else
-                        GetDbRow.Add(dr.GetName(i), dr(i))
-                    End If
-                Next 'for
-            Else
-                For i = 0 To dr.FieldCount - 1
-                    If dr.GetName(i) = Nothing Then
-                        GetDbRow.Add(i, DBNull.Value)
-                    Else
-                        GetDbRow.Add(dr.GetName(i), DBNull.Value)
-                    End If
-                Next 'for
+        Try
+            If Not DbStopFlag Then
+                If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
+                dr = Cmd.ExecuteReader() : Dim i As Integer
+                ' Of columns whose names differ only in case, the first is kept.
+                If dr.HasRows AndAlso dr.Read() Then
+                    For i = 0 To dr.FieldCount - 1
+                        If dr.GetName(i) = Nothing Then
+                            GetDbRow.Add(i, dr(i))
+                        ElseIf Not GetDbRow.Contains(dr.GetName(i)) Then
+                            GetDbRow.Add(dr.GetName(i), dr(i))
+                        End If
+                    Next 'for
+                Else
+                    For i = 0 To dr.FieldCount - 1
+                        If dr.GetName(i) = Nothing Then
+                            GetDbRow.Add(i, DBNull.Value)
+                        ElseIf Not GetDbRow.Contains(dr.GetName(i)) Then
+                            GetDbRow.Add(dr.GetName(i), DBNull.Value)
+                        End If
+                    Next 'for
+                End If
+                Cmd.Dispose()
             End If
-            Cmd.Dispose() : dr.Close()
+        Finally
+            ' Also on an error, the reader is closed, and so is a connection made here.
+            If dr IsNot Nothing Then dr.Close()
             If NewConnFlag Then CloseConn(Cmd.Connection)
-        End If
+        End Try
     End Function
 
     ''' <summary>
@@ -518,30 +551,35 @@ Public Class MsDbFun
     , Optional ByVal CommandTimeout As Integer = -1) As DataTable
         '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
         Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout
-        If ttm = -2 Then
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        If Conn IsNot Nothing Then Cmd.Connection = Conn
+        ' -2 reads the connection's string once the connection is known; a new one is read below.
+        If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
             ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Transaction IsNot Nothing Then Cmd.Transaction = Transaction
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn()
-            If ttm = -1 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If ttm < 0 Then ttm = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = True
         Else
             If ttm >= 0 Then Cmd.CommandTimeout = ttm
             NewConnFlag = False
         End If
-        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = Cmd.Connection : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
-        If Not DbStopFlag Then
-            If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
-            Dim da As New SqlDataAdapter()
-            da.SelectCommand = Cmd : da.SelectCommand.Transaction = Cmd.Transaction
-            GetDbTable = New DataTable()
-            da.Fill(GetDbTable)
-        End If
-        If NewConnFlag Then CloseConn(Cmd.Connection)
+        LastSQL = Cmd.CommandText : LastParams = Cmd.Parameters : LastConn = If(NewConnFlag, Nothing, Cmd.Connection) : LastConnStr = Cmd.Connection.ConnectionString : WriteLog()
+        Try
+            If Not DbStopFlag Then
+                If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
+                Dim da As New SqlDataAdapter()
+                da.SelectCommand = Cmd : da.SelectCommand.Transaction = Cmd.Transaction
+                GetDbTable = New DataTable()
+                da.Fill(GetDbTable)
+            End If
+        Finally
+            ' Also on an error, a connection made here is closed.
+            If NewConnFlag Then CloseConn(Cmd.Connection)
+        End Try
     End Function
 
 
@@ -645,6 +683,8 @@ Public Class MsDbFun
             Else
                 GetDbVal("UPDATE " & IncTableName & " SET " & FieldName & "=" & NewVal, , Conn, Transaction)
             End If
+        Else '计数表建立出错,返回0
+            NewVal = 0
         End If
         If NewConnFlag Then CloseConn(Conn)
         GetDbTableInc = NewVal
@@ -751,6 +791,8 @@ Public Class MsDbFun
                         GetDbVal("INSERT " & IncTableName & " (" & YearFieldName & "," & FieldName & ") VALUES (" & YearVal & "," & NewVal & ")", , Conn, Transaction)
                     Catch ex3 As Exception
                     End Try
+                Else '计数表建立出错,返回0
+                    NewVal = 0
                 End If
             End If
         ElseIf CheckValFlag = 0 Then

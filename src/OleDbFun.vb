@@ -10,10 +10,11 @@ Imports System.IO
 Imports System.Configuration
 
 Public Class OleDbFun
-    Public Shared LastSQL As String
-    Public Shared LastParams As IDataParameterCollection
-    Public Shared LastConnStr As String
-    Public Shared LastConn As OleDbConnection
+    '最后执行的语句按线程保存,同时运行的请求各用自己的
+    <ThreadStatic()> Public Shared LastSQL As String
+    <ThreadStatic()> Public Shared LastParams As IDataParameterCollection
+    <ThreadStatic()> Public Shared LastConnStr As String
+    <ThreadStatic()> Public Shared LastConn As OleDbConnection
     Public Shared DbStopFlag As Boolean
 
     '内建（预制）自定义配置项
@@ -48,10 +49,10 @@ Public Class OleDbFun
                     DBConnStr = DefConnStr
                 End If
                 If DBConnStr = "" Then
-                    Dim WebPath As String = "Web.config"
+                    Dim WebPath As String = "Web.config", DefKey As String = DefConnStr
                     If DefConnStr <> "" AndAlso DefConnStr.IndexOf("=") >= 0 Then
                         Dim Strs() As String = StrFun.StrSplitTwo(DefConnStr, "=", CompareMethod.Text)
-                        DefConnStr = Strs(0)
+                        DefKey = Strs(0)
                         WebPath = Strs(1)
                     End If
                     Dim k As Integer = 1
@@ -60,8 +61,8 @@ Public Class OleDbFun
                         WebPath = "..\" & WebPath
                         k += 1
                     End While
-                    If DefConnStr <> "" AndAlso DefConnStr.StartsWith("@") Then
-                        DBConnStr = FileFun.GetAppSet(DefConnStr.Substring(1), WebPath)
+                    If DefKey <> "" AndAlso DefKey.StartsWith("@") Then
+                        DBConnStr = FileFun.GetAppSet(DefKey.Substring(1), WebPath)
                     End If
                     If DBConnStr = "" Then
                         DBConnStr = FileFun.GetAppSet("OleDBConnStr", WebPath)
@@ -107,25 +108,25 @@ Public Class OleDbFun
     '以下函数用于重新执行最后执行的查询（为程序出错定位提供基础）
     Public Shared Function RunLastDbExec() As Integer
         If LastSQL <> Nothing Then
-            Return GetDbExec(LastSQL, LastParams, LastConn)
+            Return GetDbExec(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
         Return 0
     End Function
     Public Shared Function RunLastDbVal() As Object
         If LastSQL <> Nothing Then
-            Return GetDbVal(LastSQL, LastParams, LastConn)
+            Return GetDbVal(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
         Return Nothing
     End Function
     Public Shared Function RunLastDbRow() As SortedList
         If LastSQL <> Nothing Then
-            Return GetDbRow(LastSQL, LastParams, LastConn)
+            Return GetDbRow(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
         Return Nothing
     End Function
     Public Shared Function RunLastDbTable() As DataTable
         If LastSQL <> Nothing Then
-            Return GetDbTable(LastSQL, LastParams, LastConn)
+            Return GetDbTable(LastSQL, DbFun.CloneParams(LastParams), LastConn)
         End If
         Return Nothing
     End Function
@@ -148,26 +149,33 @@ Public Class OleDbFun
         LastConnStr = Conn.ConnectionString
         WriteLog()
 
-        If Not DbStopFlag Then
-            If CBool(Conn.State <> ConnectionState.Open) Then
-                Conn.Open()
+        Dim Cmd As OleDbCommand = Nothing
+        Try
+            If Not DbStopFlag Then
+                If CBool(Conn.State <> ConnectionState.Open) Then
+                    Conn.Open()
+                End If
+                Cmd = New OleDbCommand(SQL, Conn, Transaction)
+                Dim nCommandTimeout As Integer = CommandTimeout
+                If nCommandTimeout = -1 Then
+                    nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                End If
+                If nCommandTimeout >= 0 Then Cmd.CommandTimeout = nCommandTimeout
+                If Not Params Is Nothing Then
+                    For Each Param In Params
+                        Cmd.Parameters.Add(Param)
+                    Next
+                End If
+                GetDbExec = Cmd.ExecuteNonQuery
             End If
-            Dim Cmd As New OleDbCommand(SQL, Conn, Transaction)
-            Dim nCommandTimeout As Integer = CommandTimeout
-            If nCommandTimeout = -1 Then
-                nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+        Finally
+            '出错时也释放参数,并关闭本函数新建的连接
+            If Cmd IsNot Nothing Then
+                Cmd.Parameters.Clear()
+                Cmd.Dispose()
             End If
-            If nCommandTimeout >= 0 Then Cmd.CommandTimeout = nCommandTimeout
-            If Not Params Is Nothing Then
-                For Each Param In Params
-                    Cmd.Parameters.Add(Param)
-                Next
-            End If
-            GetDbExec = Cmd.ExecuteNonQuery
-            Cmd.Parameters.Clear()
-            Cmd.Dispose()
-        End If
-        If IsNewConn Then CloseConn(Conn)
+            If IsNewConn Then CloseConn(Conn)
+        End Try
     End Function
     Public Shared Function GetDbVal(ByVal SQL As String, Optional ByVal Params As IDataParameterCollection = Nothing, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As Object
         Dim Param As OleDbParameter
@@ -186,26 +194,33 @@ Public Class OleDbFun
         LastConnStr = Conn.ConnectionString
         WriteLog()
 
-        If Not DbStopFlag Then
-            If CBool(Conn.State <> ConnectionState.Open) Then
-                Conn.Open()
+        Dim Cmd As OleDbCommand = Nothing
+        Try
+            If Not DbStopFlag Then
+                If CBool(Conn.State <> ConnectionState.Open) Then
+                    Conn.Open()
+                End If
+                Cmd = New OleDbCommand(SQL, Conn, Transaction)
+                Dim nCommandTimeout As Integer = CommandTimeout
+                If nCommandTimeout = -1 Then
+                    nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                End If
+                If nCommandTimeout >= 0 Then Cmd.CommandTimeout = nCommandTimeout
+                If Not Params Is Nothing Then
+                    For Each Param In Params
+                        Cmd.Parameters.Add(Param)
+                    Next
+                End If
+                GetDbVal = Cmd.ExecuteScalar
             End If
-            Dim Cmd As New OleDbCommand(SQL, Conn, Transaction)
-            Dim nCommandTimeout As Integer = CommandTimeout
-            If nCommandTimeout = -1 Then
-                nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+        Finally
+            '出错时也释放参数,并关闭本函数新建的连接
+            If Cmd IsNot Nothing Then
+                Cmd.Parameters.Clear()
+                Cmd.Dispose()
             End If
-            If nCommandTimeout >= 0 Then Cmd.CommandTimeout = nCommandTimeout
-            If Not Params Is Nothing Then
-                For Each Param In Params
-                    Cmd.Parameters.Add(Param)
-                Next
-            End If
-            GetDbVal = Cmd.ExecuteScalar
-            Cmd.Parameters.Clear()
-            Cmd.Dispose()
-        End If
-        If IsNewConn Then CloseConn(Conn)
+            If IsNewConn Then CloseConn(Conn)
+        End Try
     End Function
     Public Shared Function GetDbRow(ByVal SQL As String, Optional ByVal Params As IDataParameterCollection = Nothing, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As SortedList
         Dim Param As OleDbParameter
@@ -227,45 +242,51 @@ Public Class OleDbFun
         WriteLog()
 
         GetDbRow = New SortedList(New DbClass.IgnoreCaseComparer)
-        If Not DbStopFlag Then
-            If CBool(Conn.State <> ConnectionState.Open) Then
-                Conn.Open()
+        Dim Cmd As OleDbCommand = Nothing, rs As OleDbDataReader = Nothing
+        Try
+            If Not DbStopFlag Then
+                If CBool(Conn.State <> ConnectionState.Open) Then
+                    Conn.Open()
+                End If
+                Cmd = New OleDbCommand(SQL, Conn, Transaction)
+                Dim nCommandTimeout As Integer = CommandTimeout
+                If nCommandTimeout = -1 Then
+                    nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                End If
+                If nCommandTimeout >= 0 Then Cmd.CommandTimeout = nCommandTimeout
+                If Not Params Is Nothing Then
+                    For Each Param In Params
+                        Cmd.Parameters.Add(Param)
+                    Next
+                End If
+                rs = Cmd.ExecuteReader
+                Dim n As Integer
+                '字段名只差大小写时,保留第一个
+                If rs.HasRows AndAlso rs.Read Then
+                    For n = 0 To rs.FieldCount - 1
+                        If rs.GetName(n) = Nothing Then
+                            GetDbRow.Add(n, rs(n))
+                        ElseIf Not GetDbRow.Contains(rs.GetName(n)) Then
+                            GetDbRow.Add(rs.GetName(n), rs(n))
+                        End If
+                    Next
+                Else
+                    For n = 0 To rs.FieldCount - 1
+                        If rs.GetName(n) = Nothing Then
+                            GetDbRow.Add(n, DBNull.Value)
+                        ElseIf Not GetDbRow.Contains(rs.GetName(n)) Then
+                            GetDbRow.Add(rs.GetName(n), DBNull.Value)
+                        End If
+                    Next
+                End If
             End If
-            Dim Cmd As New OleDbCommand(SQL, Conn, Transaction)
-            Dim nCommandTimeout As Integer = CommandTimeout
-            If nCommandTimeout = -1 Then
-                nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
-            End If
-            If nCommandTimeout >= 0 Then Cmd.CommandTimeout = nCommandTimeout
-            If Not Params Is Nothing Then
-                For Each Param In Params
-                    Cmd.Parameters.Add(Param)
-                Next
-            End If
-            Dim rs As OleDbDataReader = Cmd.ExecuteReader
-            Dim n As Integer
-            If rs.HasRows AndAlso rs.Read Then
-                For n = 0 To rs.FieldCount - 1
-                    If rs.GetName(n) = Nothing Then
-                        GetDbRow.Add(n, rs(n))
-                    Else
-                        GetDbRow.Add(rs.GetName(n), rs(n))
-                    End If
-                Next
-            Else
-                For n = 0 To rs.FieldCount - 1
-                    If rs.GetName(n) = Nothing Then
-                        GetDbRow.Add(n, DBNull.Value)
-                    Else
-                        GetDbRow.Add(rs.GetName(n), DBNull.Value)
-                    End If
-                Next
-            End If
-            Cmd.Dispose()
-            rs.Close()
-            Cmd.Parameters.Clear()
-        End If
-        If IsNewConn Then CloseConn(Conn)
+        Finally
+            '出错时也关闭读取器、释放参数,并关闭本函数新建的连接
+            If Cmd IsNot Nothing Then Cmd.Dispose()
+            If rs IsNot Nothing Then rs.Close()
+            If Cmd IsNot Nothing Then Cmd.Parameters.Clear()
+            If IsNewConn Then CloseConn(Conn)
+        End Try
     End Function
     Public Shared Function GetDbTable(ByVal SQL As String, Optional ByVal Params As IDataParameterCollection = Nothing, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As DataTable
         Dim Param As OleDbParameter
@@ -284,37 +305,43 @@ Public Class OleDbFun
         LastConnStr = Conn.ConnectionString
         WriteLog()
 
-        If Not DbStopFlag Then
-            Dim da As New OleDbDataAdapter(SQL, Conn)
-            Dim nCommandTimeout As Integer = CommandTimeout
-            If nCommandTimeout = -1 Then
-                nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+        Dim da As OleDbDataAdapter = Nothing
+        Try
+            If Not DbStopFlag Then
+                da = New OleDbDataAdapter(SQL, Conn)
+                Dim nCommandTimeout As Integer = CommandTimeout
+                If nCommandTimeout = -1 Then
+                    nCommandTimeout = DbFun.GetCmdTimeOut(Conn.ConnectionString)
+                End If
+                If nCommandTimeout >= 0 Then da.SelectCommand.CommandTimeout = nCommandTimeout
+                da.SelectCommand.Transaction = Transaction
+                If Not Params Is Nothing Then
+                    For Each Param In Params
+                        da.SelectCommand.Parameters.Add(Param)
+                    Next
+                End If
+                GetDbTable = New DataTable
+                da.Fill(GetDbTable)
             End If
-            If nCommandTimeout >= 0 Then da.SelectCommand.CommandTimeout = nCommandTimeout
-            da.SelectCommand.Transaction = Transaction
-            If Not Params Is Nothing Then
-                For Each Param In Params
-                    da.SelectCommand.Parameters.Add(Param)
-                Next
-            End If
-            GetDbTable = New DataTable
-            da.Fill(GetDbTable)
-            da.SelectCommand.Parameters.Clear()
-        End If
-        If IsNewConn Then CloseConn(Conn)
+        Finally
+            '出错时也释放参数,并关闭本函数新建的连接
+            If da IsNot Nothing Then da.SelectCommand.Parameters.Clear()
+            If IsNewConn Then CloseConn(Conn)
+        End Try
     End Function
     Public Shared Function GetDbExec(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As Integer
         Dim nCommandTimeout As Integer = CommandTimeout
-        If nCommandTimeout = -2 Then
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        '-2在连接确定后取连接字符串的设定,新建的连接在下面取
+        If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
             nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         If Not Transaction Is Nothing Then Cmd.Transaction = Transaction
         Dim IsNewConn As Boolean
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn("")                  '获取新的数据库连接
-            If nCommandTimeout = -1 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If nCommandTimeout < 0 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If nCommandTimeout >= 0 Then
                 Cmd.CommandTimeout = nCommandTimeout
             End If
@@ -328,32 +355,37 @@ Public Class OleDbFun
 
         LastSQL = Cmd.CommandText
         LastParams = Cmd.Parameters
-        LastConn = Cmd.Connection
+        LastConn = If(IsNewConn, Nothing, Cmd.Connection)
 
         LastConnStr = Cmd.Connection.ConnectionString
         WriteLog()
 
-        If Not DbStopFlag Then
-            If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
-                Cmd.Connection.Open()
+        Try
+            If Not DbStopFlag Then
+                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                    Cmd.Connection.Open()
+                End If
+                GetDbExec = Cmd.ExecuteNonQuery
+                Cmd.Dispose()
             End If
-            GetDbExec = Cmd.ExecuteNonQuery
-            Cmd.Dispose()
-        End If
-        If IsNewConn Then CloseConn(Cmd.Connection)
+        Finally
+            '出错时也关闭本函数新建的连接
+            If IsNewConn Then CloseConn(Cmd.Connection)
+        End Try
     End Function
     Public Shared Function GetDbVal(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As Object
         Dim nCommandTimeout As Integer = CommandTimeout
-        If nCommandTimeout = -2 Then
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        '-2在连接确定后取连接字符串的设定,新建的连接在下面取
+        If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
             nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         If Not Transaction Is Nothing Then Cmd.Transaction = Transaction
         Dim IsNewConn As Boolean
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn("")                  '获取新的数据库连接
-            If nCommandTimeout = -1 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If nCommandTimeout < 0 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If nCommandTimeout >= 0 Then
                 Cmd.CommandTimeout = nCommandTimeout
             End If
@@ -367,32 +399,37 @@ Public Class OleDbFun
 
         LastSQL = Cmd.CommandText
         LastParams = Cmd.Parameters
-        LastConn = Cmd.Connection
+        LastConn = If(IsNewConn, Nothing, Cmd.Connection)
 
         LastConnStr = Cmd.Connection.ConnectionString
         WriteLog()
 
-        If Not DbStopFlag Then
-            If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
-                Cmd.Connection.Open()
+        Try
+            If Not DbStopFlag Then
+                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                    Cmd.Connection.Open()
+                End If
+                GetDbVal = Cmd.ExecuteScalar
+                Cmd.Dispose()
             End If
-            GetDbVal = Cmd.ExecuteScalar
-            Cmd.Dispose()
-        End If
-        If IsNewConn Then CloseConn(Cmd.Connection)
+        Finally
+            '出错时也关闭本函数新建的连接
+            If IsNewConn Then CloseConn(Cmd.Connection)
+        End Try
     End Function
     Public Shared Function GetDbRow(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As SortedList
         Dim nCommandTimeout As Integer = CommandTimeout
-        If nCommandTimeout = -2 Then
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        '-2在连接确定后取连接字符串的设定,新建的连接在下面取
+        If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
             nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         If Not Transaction Is Nothing Then Cmd.Transaction = Transaction
         Dim IsNewConn As Boolean
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn("")                  '获取新的数据库连接
-            If nCommandTimeout = -1 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If nCommandTimeout < 0 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If nCommandTimeout >= 0 Then
                 Cmd.CommandTimeout = nCommandTimeout
             End If
@@ -406,52 +443,59 @@ Public Class OleDbFun
 
         LastSQL = Cmd.CommandText
         LastParams = Cmd.Parameters
-        LastConn = Cmd.Connection
+        LastConn = If(IsNewConn, Nothing, Cmd.Connection)
 
         LastConnStr = Cmd.Connection.ConnectionString
         WriteLog()
 
         GetDbRow = New SortedList(New DbClass.IgnoreCaseComparer)
-        If Not DbStopFlag Then
-            If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
-                Cmd.Connection.Open()
+        Dim rs As OleDbDataReader = Nothing
+        Try
+            If Not DbStopFlag Then
+                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                    Cmd.Connection.Open()
+                End If
+                rs = Cmd.ExecuteReader
+                Dim n As Integer
+                '字段名只差大小写时,保留第一个
+                If rs.HasRows AndAlso rs.Read Then
+                    For n = 0 To rs.FieldCount - 1
+                        If rs.GetName(n) = Nothing Then
+                            GetDbRow.Add(n, rs(n))
+                        ElseIf Not GetDbRow.Contains(rs.GetName(n)) Then
+                            GetDbRow.Add(rs.GetName(n), rs(n))
+                        End If
+                    Next
+                Else
+                    For n = 0 To rs.FieldCount - 1
+                        If rs.GetName(n) = Nothing Then
+                            GetDbRow.Add(n, DBNull.Value)
+                        ElseIf Not GetDbRow.Contains(rs.GetName(n)) Then
+                            GetDbRow.Add(rs.GetName(n), DBNull.Value)
+                        End If
+                    Next
+                End If
+                Cmd.Dispose()
             End If
-            Dim rs As OleDbDataReader = Cmd.ExecuteReader
-            Dim n As Integer
-            If rs.HasRows AndAlso rs.Read Then
-                For n = 0 To rs.FieldCount - 1
-                    If rs.GetName(n) = Nothing Then
-                        GetDbRow.Add(n, rs(n))
-                    Else
-                        GetDbRow.Add(rs.GetName(n), rs(n))
-                    End If
-                Next
-            Else
-                For n = 0 To rs.FieldCount - 1
-                    If rs.GetName(n) = Nothing Then
-                        GetDbRow.Add(n, DBNull.Value)
-                    Else
-                        GetDbRow.Add(rs.GetName(n), DBNull.Value)
-                    End If
-                Next
-            End If
-            Cmd.Dispose()
-            rs.Close()
-        End If
-        If IsNewConn Then CloseConn(Cmd.Connection)
+        Finally
+            '出错时也关闭读取器,并关闭本函数新建的连接
+            If rs IsNot Nothing Then rs.Close()
+            If IsNewConn Then CloseConn(Cmd.Connection)
+        End Try
     End Function
     Public Shared Function GetDbTable(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As DataTable
         Dim nCommandTimeout As Integer = CommandTimeout
-        If nCommandTimeout = -2 Then
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        If Not Conn Is Nothing Then Cmd.Connection = Conn
+        '-2在连接确定后取连接字符串的设定,新建的连接在下面取
+        If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
             nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
         End If
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         If Not Transaction Is Nothing Then Cmd.Transaction = Transaction
         Dim IsNewConn As Boolean
         If Cmd.Connection Is Nothing Then
             Cmd.Connection = NewConn("")                  '获取新的数据库连接
-            If nCommandTimeout = -1 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
+            If nCommandTimeout < 0 Then nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
             If nCommandTimeout >= 0 Then
                 Cmd.CommandTimeout = nCommandTimeout
             End If
@@ -465,22 +509,26 @@ Public Class OleDbFun
 
         LastSQL = Cmd.CommandText
         LastParams = Cmd.Parameters
-        LastConn = Cmd.Connection
+        LastConn = If(IsNewConn, Nothing, Cmd.Connection)
 
         LastConnStr = Cmd.Connection.ConnectionString
         WriteLog()
 
-        If Not DbStopFlag Then
-            If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
-                Cmd.Connection.Open()
+        Try
+            If Not DbStopFlag Then
+                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                    Cmd.Connection.Open()
+                End If
+                Dim da As OleDbDataAdapter = New OleDbDataAdapter
+                da.SelectCommand = Cmd
+                da.SelectCommand.Transaction = Cmd.Transaction
+                GetDbTable = New DataTable
+                da.Fill(GetDbTable)
             End If
-            Dim da As OleDbDataAdapter = New OleDbDataAdapter
-            da.SelectCommand = Cmd
-            da.SelectCommand.Transaction = Cmd.Transaction
-            GetDbTable = New DataTable
-            da.Fill(GetDbTable)
-        End If
-        If IsNewConn Then CloseConn(Cmd.Connection)
+        Finally
+            '出错时也关闭本函数新建的连接
+            If IsNewConn Then CloseConn(Cmd.Connection)
+        End Try
     End Function
     Public Shared Function GetDbTableInc(ByVal TableName As String, ByVal FieldName As String, Optional ByVal InitVal As Integer = 1, Optional ByVal ReSetFlag As Boolean = False, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing) As Integer
         Dim IsNewConn As Boolean
@@ -571,6 +619,9 @@ Public Class OleDbFun
             Else
                 GetDbVal("UPDATE " & TableName & "_" & FieldName & "_Inc SET " & FieldName & "=" & GetDbTableInc, Nothing, Conn, Transaction)
             End If
+        Else
+            '新建记录表出错,返回0
+            GetDbTableInc = 0
         End If
 
         If IsNewConn Then CloseConn(Conn)
@@ -659,6 +710,9 @@ Public Class OleDbFun
                     GetDbVal("INSERT " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc (" & YearFieldName & "," & FieldName & ") VALUES (" & YearVal & "," & GetDbTableYearInc & ")", Nothing, Conn, Transaction)
                 Catch ex4 As Exception
                 End Try
+            Else
+                '新建记录表出错,返回0
+                GetDbTableYearInc = 0
             End If
         Else
             If ReSetFlag AndAlso Not IsDBNull(ret) Then

@@ -553,11 +553,13 @@ Public Class StrFun
 
         If Str Is Nothing Then Str = ""
         HeadStr = StrPos(Str, (HandLen < 0), StaChar, EndChar)
+        ' With no character outside the alphabet, the tail starts past the end.
+        If HandLen < 0 AndAlso HeadStr = 0 Then HeadStr = Str.Length + 1
 
         If HandLen < 0 Then
             If HandLen = -99 Then
                 HandLen = HeadStr - Str.Length - 1
-                KeepStr = Left(Str, HeadStr)
+                KeepStr = Right(Str, HandLen * -1)
             ElseIf (HandLen * -1) > Str.Length Then
                 HandLen = Str.Length * -1
                 KeepStr = Str
@@ -1169,7 +1171,7 @@ Public Class StrFun
         ' Slot 0 stands for all tables together, hence one slot more than the table count.
         ReDim bChk(iRowAryCnt)
         For iRankAryIdx = 0 To UBound(aryRank)
-            idx = 0
+            idx = 0 : sName = Nothing : Val = Nothing
             If aryRank(iRankAryIdx).IndexOf("=") >= 0 Then
                 aryRank1 = StrSplitTwo(aryRank(iRankAryIdx))
                 If aryRank1(0).IndexOf("?") >= 0 Then
@@ -1199,14 +1201,14 @@ Public Class StrFun
                         iRowAryIdx = 0
                     Else
                         iRowAryIdx = -1
-                        Try
-                            For i = 0 To iRowAryCnt - 1
+                        For i = 0 To iRowAryCnt - 1
+                            Try
                                 If CType(RowsAry(i)(0), DataRow).Table.TableName = sTblName Then
                                     iRowAryIdx = i + 1
                                 End If
-                            Next
-                        Catch ex As Exception
-                        End Try
+                            Catch ex As Exception
+                            End Try
+                        Next
                     End If
                 Else
                     If iRowAryIdx <= 0 Then
@@ -1221,15 +1223,15 @@ Public Class StrFun
                     iRowAryIdx = -1
                 End If
                 ' A condition is a ChkRank filter on the Code of the table's last row. A failing
-                ' condition skips the entry, and a table that already passed one is skipped by
-                ' later conditional entries.
+                ' condition, or a table without rows, skips the entry, and a table that already
+                ' passed one is skipped by later conditional entries.
                 If sName <> "" Then
                     If iRowAryIdx >= 0 AndAlso bChk(iRowAryIdx) Then
                         iRowAryIdx = -1
                     ElseIf iRowAryIdx = 0 Then
                         Dim sTmpName1 As String
                         For i = 0 To iRowAryCnt - 1
-                            sTmpName1 = sTmpName1 & "." & RowsAry(i)(CType(RowsAry(i), DataRow()).Length - 1)("Code")
+                            If CType(RowsAry(i), DataRow()).Length > 0 Then sTmpName1 = sTmpName1 & "." & RowsAry(i)(CType(RowsAry(i), DataRow()).Length - 1)("Code")
                         Next
                         If sTmpName1 <> "" AndAlso ChkRank(sTmpName1.Substring(1), sName) = False Then
                             iRowAryIdx = -1
@@ -1237,7 +1239,7 @@ Public Class StrFun
                             bChk(0) = True
                         End If
                     ElseIf iRowAryIdx > 0 Then
-                        If ChkRank(RowsAry(iRowAryIdx - 1)(CType(RowsAry(iRowAryIdx - 1), DataRow()).Length - 1)("Code"), sName) = False Then
+                        If CType(RowsAry(iRowAryIdx - 1), DataRow()).Length = 0 OrElse ChkRank(RowsAry(iRowAryIdx - 1)(CType(RowsAry(iRowAryIdx - 1), DataRow()).Length - 1)("Code"), sName) = False Then
                             iRowAryIdx = -1
                         Else
                             bChk(iRowAryIdx) = True

@@ -102,6 +102,15 @@ Public Class DbFun
 
     End Function
 
+    ' Copies of the parameters, free of the command that holds them, for the RunLast* calls.
+    Friend Shared Function CloneParams(ByVal Params As IDataParameterCollection) As DbClass.ParameterCollection
+        If Params Is Nothing Then Return Nothing
+        CloneParams = New DbClass.ParameterCollection
+        For Each Param As ICloneable In Params
+            CloneParams.Add(Param.Clone())
+        Next
+    End Function
+
     '資料表新增上層欄位 PrvFieldName:自動尋找所屬上層值: _Prv_FieldName, iChildFieldName:自己所屬一階上層所包含的項目數: _iChild_FieldName
     Public Shared Function TableAddPrv(ByRef DT As DataTable, _
         FieldName As String, Optional PrvFieldName As String = Nothing, Optional iChildFieldName As String = Nothing) As DataTable

@@ -301,20 +301,20 @@ Public Class WebDDListFun
                 If DDL.DataValueField <> Nothing Then
                     ' A list that has a DataSource and no field names passed is left untouched.
                     If DDL.DataSource Is Nothing Or TextField <> Nothing Or ValueField <> Nothing Then
-                        If ClearFlag Then
-                            DDL.Items.Clear()
-                        End If
                         item = New WebControls.ListItem
                         With item
                             ' Row(...) is late-bound, so any row indexed by column name works. A
                             ' DBNull or missing column raises an error that the Catch swallows,
-                            ' returning Nothing, possibly after the items were already cleared.
+                            ' returning Nothing before the items are cleared.
                             .Value = Row(DDL.DataValueField)
                             If DDL.DataTextField <> Nothing Then
                                 item.Text = Row(DDL.DataTextField)
                             End If
                             item.Selected = True
                         End With
+                        If ClearFlag Then
+                            DDL.Items.Clear()
+                        End If
                         DDL.Items.Add(item)
                         SetDDListRow = item
                     End If

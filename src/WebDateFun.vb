@@ -107,9 +107,9 @@ Public Class WebDateFun
                     ' session or from today.
                     Case 0, 1, 2, 3
                         DefMonth = 0
-                        If ChkDate.Length > 0 Then DefMonth = parDate
+                        If ChkDate.Length > 0 Then DefMonth = ChkDate
                         If (DefMonth > 12) Or (DefMonth = 0) Then
-                            If Session_Month <> Nothing AndAlso Not IsNothing(HttpContext.Current.Session(Session_Month)) Then
+                            If Session_Month <> Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Month)) Then
                                 Try
                                     DefMon = HttpContext.Current.Session(Session_Month)
                                     If DefMon <= 0 Then DefMon = Date.Now.Month
@@ -129,7 +129,7 @@ Public Class WebDateFun
                             Else
                                 If ChkDate.Length > 0 AndAlso Day >= 0 Then Day = DefMonth
 
-                                If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current.Session(Session_Year)) Then
+                                If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Year)) Then
                                     Try
                                         DefYear = HttpContext.Current.Session(Session_Year)
                                         If DefYear <= 0 Then DefYear = Date.Now.Year
@@ -149,7 +149,7 @@ Public Class WebDateFun
                             End If
                         Else
                             DefMon = DefMonth
-                            If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current.Session(Session_Year)) Then
+                            If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Year)) Then
                                 Try
                                     DefYear = HttpContext.Current.Session(Session_Year)
                                     If DefYear <= 0 Then DefYear = Date.Now.Year
@@ -167,8 +167,8 @@ Public Class WebDateFun
                         If ChkDate.Length = 4 Then
                             If DefYear <= 12 Then
                                 DefMon = DefYear
-                                Day = ChkDate.Substring(ChkDate.Length - 2, 2)
-                                If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current.Session(Session_Year)) Then
+                                If Day >= 0 Then Day = ChkDate.Substring(ChkDate.Length - 2, 2)
+                                If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Year)) Then
                                     Try
                                         DefYear = HttpContext.Current.Session(Session_Year)
                                         If DefYear <= 0 Then DefYear = Date.Now.Year
@@ -181,7 +181,7 @@ Public Class WebDateFun
 
                             ElseIf DefYear = 20 Or DefYear = 19 Then
                                 DefYear = ChkDate
-                                If Not Session_Month = Nothing AndAlso Not IsNothing(HttpContext.Current.Session(Session_Month)) Then
+                                If Not Session_Month = Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Month)) Then
                                     Try
                                         DefMon = HttpContext.Current.Session(Session_Month)
                                         If DefMon <= 0 Then DefMon = Date.Now.Month
@@ -215,7 +215,7 @@ Public Class WebDateFun
                     Case Else
                         DefYear = ChkDate.Substring(0, 4)
                         DefMon = ChkDate.Substring(4, 2)
-                        Day = ChkDate.Substring(6, 2)
+                        If Day >= 0 Then Day = ChkDate.Substring(6, 2)
                 End Select
                 ' Years below 1911 are ROC years, so 112 becomes 2023.
                 If DefYear < 1911 Then DefYear += 1911

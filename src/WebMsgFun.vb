@@ -9,10 +9,10 @@ Imports System.Web.UI
 ''' <remarks></remarks>
 Public Class WebMsgFun
     ''' <summary>
-    ''' One table serves the whole application, keyed by page instance. Each entry is removed on
-    ''' that page's Unload.
+    ''' One table serves the whole application, keyed by page instance, and is synchronized for
+    ''' requests on several threads. Each entry is removed on that page's Unload.
     ''' </summary>
-    Private Shared m_executingPages As Hashtable = Nothing
+    Private Shared m_executingPages As Hashtable = Hashtable.Synchronized(New Hashtable())
 
 #Region "<<傳出 方法function>>"
 

@@ -26,7 +26,7 @@ Public Class WebScriptFun
         ' A Nothing stamp starts a run: the current time, as text, goes to the session and back to
         ' the caller. A later run overwrites it, so an older run's stamp no longer matches.
         If TimeStampStr Is Nothing Then
-            TimeStampStr = Now()
+            TimeStampStr = Now().ToString("yyyy/MM/dd HH:mm:ss.fffffff")
             CType(HttpContext.Current.Handler, Page).Session(RunName) = TimeStampStr
         ElseIf TimeStampStr <> CType(HttpContext.Current.Handler, Page).Session(RunName) Then
             ' Buffered output is discarded so only the notice is sent. Response.End ends the
@@ -94,8 +94,8 @@ Public Class WebScriptFun
 
 #Region "<<私用 方法function>>"
 
-    '加入Queue,Unload時回應
-    Private Shared s_executingPages As Hashtable = Nothing
+    '加入Queue,Unload時回應 (synchronized for requests on several threads)
+    Private Shared s_executingPages As Hashtable = Hashtable.Synchronized(New Hashtable())
 
     Private Shared Sub s_ExecutingPage_Unload(ByVal sender As Object, ByVal e As EventArgs)
         If s_executingPages IsNot Nothing Then

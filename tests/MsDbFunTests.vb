@@ -37,6 +37,9 @@ Public Class MsDbFunTests
         Assert.Equal(#3/5/1990 10:20:30 AM#, Row("born"))
         Assert.Equal(2.0, Row("Score"))
         Assert.Equal("Born,Id,Name,Score", String.Join(",", Row.Keys.Cast(Of String)))
+        Row = MsDbFun.GetDbRow("SELECT Name, Id AS name FROM Person WHERE Id=1")
+        Assert.Equal(1, Row.Count)
+        Assert.Equal("Ann", Row("Name"))
         Row = MsDbFun.GetDbRow("SELECT Id, Name FROM Person WHERE Id=@Id", P("@Id", 9))
         Assert.Equal(2, Row.Count)
         Assert.True(IsDBNull(Row("id")) AndAlso IsDBNull(Row("name")))
@@ -83,6 +86,8 @@ Public Class MsDbFunTests
         Assert.Equal("Cy", MsDbFun.GetDbRow(Cmd, Conn)("NAME"))
         Assert.Same(Conn, Cmd.Connection)
         Assert.Equal("3,Cy", StrFun.DTToStr(MsDbFun.GetDbTable(New SqlCommand("SELECT Id, Name FROM Person"), Conn)))
+        Assert.Equal("Cy", MsDbFun.GetDbVal(New SqlCommand("SELECT Name FROM Person"), Conn, , -2))
+        Assert.Equal("Cy", MsDbFun.GetDbVal(New SqlCommand("SELECT Name FROM Person"), , , -2))
         MsDbFun.CloseConn(Conn)
     End Sub
 
@@ -111,6 +116,23 @@ Public Class MsDbFunTests
         Assert.Equal("Fa", MsDbFun.RunLastDbRow()("Name"))
         MsDbFun.GetDbTable("SELECT Id FROM Person WHERE Id>@Id ORDER BY Id", P("@Id", 6))
         Assert.Equal("7;7", StrFun.DTToStr(MsDbFun.RunLastDbTable()))
+        Dim Cmd As New SqlCommand("SELECT COUNT(*) FROM Person WHERE Id=@Id")
+        Cmd.Parameters.AddWithValue("@Id", 7)
+        MsDbFun.GetDbVal(Cmd)
+        Assert.Equal(2, MsDbFun.RunLastDbVal())
+        ' Each thread has its own last statement.
+        Dim Other As New Threading.Thread(Sub() MsDbFun.GetDbVal("SELECT 1"))
+        Other.Start() : Other.Join()
+        Assert.Equal(2, MsDbFun.RunLastDbVal())
+    End Sub
+
+    <Fact>
+    Public Sub FailedStatementsReleaseTheirConnection()
+        MsDbFun.DefConnStr = SqlServerHost.ConnStr & ";Max Pool Size=1;Connect Timeout=3"
+        Assert.Throws(Of SqlException)(Function() MsDbFun.GetDbVal("SELECT * FROM NoTable"))
+        Assert.Throws(Of SqlException)(Function() MsDbFun.GetDbRow("SELECT * FROM NoTable"))
+        Assert.Throws(Of SqlException)(Function() MsDbFun.GetDbExec(New SqlCommand("SELECT * FROM NoTable")))
+        Assert.Equal(0, MsDbFun.GetDbVal("SELECT COUNT(*) FROM Person"))
     End Sub
 
     <Fact>
@@ -181,6 +203,7 @@ Public Class SqlConnStrTests
         WriteConfig(Path.Combine(Root, "a", "Web.config"), "Mine", "server=w", "SqlDBConnStr", "server=s")
         Directory.SetCurrentDirectory(Path.Combine(Root, "a"))
         MsDbFun.DefConnStr = "@Mine=my.config"
+        Assert.Equal("server=m;database=x", MsDbFun.GetSqlConnStr())
         Assert.Equal("server=m;database=x", MsDbFun.GetSqlConnStr())
         MsDbFun.DefConnStr = "@Mine"
         Assert.Equal("server=w", MsDbFun.GetSqlConnStr())

@@ -63,6 +63,7 @@ Public Class OleDbFunTests
         Directory.SetCurrentDirectory(Path.Combine(Root, "a"))
         OleDbFun.DefConnStr = "@Mine=other.config"
         Assert.Equal("Provider=P;Data Source=m", OleDbFun.GetOleConnStr())
+        Assert.Equal("Provider=P;Data Source=m", OleDbFun.GetOleConnStr())
         OleDbFun.DefConnStr = "@Mine"
         Assert.Equal("Provider=P;Data Source=w", OleDbFun.GetOleConnStr())
         OleDbFun.DefConnStr = "Provider=P;Data Source=def"

@@ -108,6 +108,8 @@ Public Class StrFunTests
         Assert.Equal("AB100", StrFun.AdjNumStr("AB099"))
         Assert.Equal("AB098", StrFun.AdjNumStr("AB099", -1))
         Assert.Equal("100AB", StrFun.AdjNumStr("099AB", 1, -2))
+        Assert.Equal("124AB", StrFun.AdjNumStr("123AB", 1, -99))
+        Assert.Equal("133", StrFun.AdjNumStr("123", 1, -1))
         Assert.Equal("999", StrFun.AdjNumStr("000", -1))
         Assert.Equal("A10", StrFun.AdjNumStr("A0Z", 1, 0, 0, "0", "Z"))
         Assert.Equal("AB", StrFun.StrHeadStr("AB099", 99))
@@ -138,7 +140,7 @@ Public Class StrFunTests
         Assert.Equal("A/B", StrFun.JoinStr("A", "B", "/"))
     End Sub
 
-    Private Shared Function CodeRows() As DataRow()()
+    Private Shared Function CodeRows(Optional AreaCode As String = "A01") As DataRow()()
         Dim DS As New DataSet
         Dim Area As DataTable = DS.Tables.Add("Area"), Kind As DataTable = DS.Tables.Add("Kind")
         For Each DT As DataTable In DS.Tables
@@ -146,7 +148,7 @@ Public Class StrFunTests
         Next
         Area.Rows.Add("A", "North") : Area.Rows.Add("A0", "Taipei") : Area.Rows.Add("A01", "Daan") : Area.Rows.Add("B", "South")
         Kind.Rows.Add("1", "Food") : Kind.Rows.Add("12", "Fruit")
-        Return StrFun.GetNameRowsAry(DS, Nothing, "A01", "12")
+        Return StrFun.GetNameRowsAry(DS, Nothing, AreaCode, "12")
     End Function
 
     <Fact>
@@ -171,6 +173,9 @@ Public Class StrFunTests
         Assert.Equal("North/Fruit", StrFun.GetNameRanks(Rows, "1=1;2&/=2"))
         Assert.Equal("Daan", StrFun.GetNameRanks(Rows, "1?[$] LIKE 'B%'=1;1?[$] LIKE 'A%'=3"))
         Assert.Equal("North", StrFun.GetNameRanks(Rows, "1?[$] LIKE 'A%'=1;1?[$] LIKE 'A%'=3"))
+        Assert.Equal("North－Fruit", StrFun.GetNameRanks(Rows, "1&/?[$] LIKE 'A%'=1;2=2"))
+        Assert.Equal("Fruit", StrFun.GetNameRanks(CodeRows("C"), "#Kind=2", , "Name"))
+        Assert.Equal("Fruit", StrFun.GetNameRanks(CodeRows("C"), "1?[$] LIKE 'A%'=1;#*?[$] LIKE '1%'=2", , "Name"))
         Assert.Equal("North－Taipei", StrFun.GetNameRanks(Rows(0), "1~2"))
     End Sub
 

@@ -115,6 +115,10 @@ Public Class WebTests
         Assert.Equal("Vee", WebDDListFun.SetDDListRow(DDL, Nothing, "v", "Vee").Text)
         Assert.Null(WebDDListFun.SetDDListRow(DDL, Nothing))
         Assert.Null(WebDDListFun.SetDDListRow(New DropDownList, Row))
+        Dim NoColumn As New DropDownList With {.DataValueField = "NoColumn"}
+        NoColumn.Items.Add("old")
+        Assert.Null(WebDDListFun.SetDDListRow(NoColumn, Row))
+        Assert.Equal(1, NoColumn.Items.Count)
 
         Dim Panel As New Panel, Inner As New Panel, D2 As New DropDownList With {.DataValueField = "Code"}
         Inner.Controls.Add(D2) : Panel.Controls.Add(Inner) : Panel.Controls.Add(New DropDownList With {.DataValueField = "Name"})

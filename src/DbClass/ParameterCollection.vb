@@ -14,8 +14,8 @@ Public Class ParameterCollection
     Implements IDataParameterCollection
 
     ''' <summary>
-    ''' Get returns the first match or Nothing. Set ignores the name and appends the value, so
-    ''' assigning to an existing name adds a second parameter.
+    ''' Get returns the first match or Nothing. Set replaces the first match, or appends the
+    ''' value when no entry has that name.
     ''' </summary>
     Public Default Property Item(ByVal parameterName As String) As Object Implements IDataParameterCollection.Item
 
@@ -28,7 +28,8 @@ Public Class ParameterCollection
         End Get
 
         Set(ByVal Value As Object)
-            List.Add(Value)
+            Dim i As Integer = IndexOf(parameterName)
+            If i >= 0 Then List(i) = Value Else List.Add(Value)
         End Set
 
     End Property
