@@ -282,9 +282,11 @@ Public Class OleDbFun
             End If
         Finally
             '出错时也关闭读取器、释放参数,并关闭本函数新建的连接
-            If Cmd IsNot Nothing Then Cmd.Dispose()
             If rs IsNot Nothing Then rs.Close()
-            If Cmd IsNot Nothing Then Cmd.Parameters.Clear()
+            If Cmd IsNot Nothing Then
+                Cmd.Dispose()
+                Cmd.Parameters.Clear()
+            End If
             If IsNewConn Then CloseConn(Conn)
         End Try
     End Function
