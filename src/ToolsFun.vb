@@ -21,7 +21,7 @@ Public Class DbFun
 
         For i = 0 To Params.Count - 1
             Param = Params(i)
-            Select Case Left(SQLType, 1)
+            Select Case SQLType
                 Case "I"
                     If sSql1 = Nothing Then sSql1 = Mid(Param.ParameterName, GetParamNameStart) : sSql2 = Param.ParameterName Else sSql1 &= ", " & Mid(Param.ParameterName, GetParamNameStart) : sSql2 &= ", " & Param.ParameterName
                 Case "U"

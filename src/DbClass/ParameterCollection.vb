@@ -53,7 +53,7 @@ Public Class ParameterCollection
 
             Dim Value As IDataParameter = List.Item(i)
 
-            If StrComp(Value.ParameterName(), parameterName, CompareMethod.Text) = 0 Then
+            If StrComp(Value.ParameterName, parameterName, CompareMethod.Text) = 0 Then
 
                 Return i
 
