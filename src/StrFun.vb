@@ -45,7 +45,7 @@ Public Class StrFun
         ' Fields is a comma list. Each entry is a column index, a column name, or an "x=y" entry
         ' applied to the item at the same position (see FDToStr).
         If Fields <> Nothing Then
-            FieldAry = Fields.Split(CChar(","))
+            FieldAry = Fields.Split(","c)
         End If
 
         If sRow = Nothing Then sRow = ";"
@@ -98,7 +98,7 @@ Public Class StrFun
                                 ) As String
 
 
-        Dim I, K, J As Integer
+        Dim I, J As Integer
         Dim RetStr As String
 
         If Row Is Nothing Then
@@ -151,7 +151,7 @@ Public Class StrFun
                         If IsNumeric(FieldAry(I)) Then
                             .Append(Row(CInt(FieldAry(I))))
                         ElseIf FieldAry(I).IndexOf("=") > 0 Then
-                            .Append(FDToStr(Row(I), FieldAry(I).Split(CChar("=")), "="))
+                            .Append(FDToStr(Row(I), FieldAry(I).Split("="c), "="))
                         Else
                             .Append(Row(FieldAry(I)))
                         End If
@@ -226,10 +226,8 @@ Public Class StrFun
     Public Shared Function atof(ByVal sObj As Object) As Double
         Try
             Dim I As Integer
-            Dim blnNegative As Boolean
             Dim Str As String
             Str = CStr(sObj)
-            blnNegative = True
             Str = Str.Replace(",", "")
             I = GetNumIdx(Str)
 
@@ -602,7 +600,7 @@ Public Class StrFun
 
         Dim st As Char
         Dim Sta, End_ As Integer
-        Dim I, Range, Ch As Integer
+        Dim I, Ch As Integer
 
         If Str Is Nothing Then Return 0
 
@@ -626,7 +624,6 @@ Public Class StrFun
         If End_ <= Sta Then
             Sta = End_
         End If
-        Range = End_ - Sta + 1
 
         If HandNumFlag = True Then
             I = 1
@@ -739,7 +736,7 @@ Public Class StrFun
                                ) As String
         Dim I As Integer
         Dim Sta, End_, Range As Integer
-        Dim Return_, Except_ As String
+        Dim Return_, Sign As String
 
         Sta = CharToNum(StaChar)
         End_ = CharToNum(EndChar)
@@ -762,7 +759,7 @@ Public Class StrFun
         Range = End_ - Sta + 1
 
         Return_ = ""
-        Except_ = ""
+        Sign = ""
 
         ' A negative Num with StrLen set wraps modulo the largest value of that width plus one. In
         ' base 10 with StrLen 3, I = 1000, so -1 becomes 999. Without StrLen, the magnitude is
@@ -773,7 +770,7 @@ Public Class StrFun
                 Num = I - Num * -1 Mod I
             Else
                 Num = Num * -1
-                Except_ = "-"
+                Sign = "-"
             End If
         End If
 
@@ -796,8 +793,8 @@ Public Class StrFun
                                                 , NumToChar(Sta)) & Return_
         End If
 
-        If Except_ <> "" Then
-            Return_ = Except_ & Return_
+        If Sign <> "" Then
+            Return_ = Sign & Return_
         End If
 
         Return Return_
@@ -1153,7 +1150,7 @@ Public Class StrFun
             End Try
         End Try
 
-        aryRank = NameRank.Split(CChar(";"))
+        aryRank = NameRank.Split(";"c)
         Name = Nothing
         If NameRank.Length > 1 AndAlso NameField Is Nothing Then
             NameField = "Name"
@@ -1306,7 +1303,7 @@ Public Class StrFun
         End If
 
         If Codes.Length < iNameRows Then
-            iNameRows = CInt(Codes.Length)
+            iNameRows = Codes.Length
         End If
 
         ReDim GetNameRowsAry(iNameRows - 1)
