@@ -384,9 +384,8 @@ Public Class MsDbFun
     , Optional ByRef Conn As SqlConnection = Nothing _
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As Integer
-        '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
+        'Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
         Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Conn IsNot Nothing Then Cmd.Connection = Conn
         ' -2 reads the connection's string once the connection is known; a new one is read below.
         If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
@@ -406,8 +405,7 @@ Public Class MsDbFun
         Try
             If Not DbStopFlag Then
                 If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
-                Dim Rtn As Integer = Cmd.ExecuteNonQuery() : Cmd.Dispose()
-                GetDbExec = Rtn
+                GetDbExec = Cmd.ExecuteNonQuery() : Cmd.Dispose()
             End If
         Finally
             ' Also on an error, a connection made here is closed.
@@ -432,9 +430,8 @@ Public Class MsDbFun
     , Optional ByRef Conn As SqlConnection = Nothing _
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As Object
-        '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
+        'Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
         Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Conn IsNot Nothing Then Cmd.Connection = Conn
         ' -2 reads the connection's string once the connection is known; a new one is read below.
         If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
@@ -454,8 +451,7 @@ Public Class MsDbFun
         Try
             If Not DbStopFlag Then
                 If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
-                Dim Rtn As Object = Cmd.ExecuteScalar() : Cmd.Dispose()
-                GetDbVal = Rtn
+                GetDbVal = Cmd.ExecuteScalar() : Cmd.Dispose()
             End If
         Finally
             ' Also on an error, a connection made here is closed.
@@ -464,7 +460,7 @@ Public Class MsDbFun
     End Function
 
     ''' <summary>
-    ''' ''' <returns></returns>
+    ''' 获得第一行所有列的集合
     ''' </summary>
     ''' <param name="Cmd">SQL语句</param>
     ''' <param name="Conn">连接,没有则新建,检查只增加后关闭</param>
@@ -474,16 +470,14 @@ Public Class MsDbFun
     ''' </param>
     ''' <returns></returns>
     ''' <remarks>
-    ''' 获得第一行所有列的集合
     ''' 1.查找(没有System.Data.IDataParameterCollection可以使用)
     ''' </remarks>
     Public Shared Function GetDbRow(ByVal Cmd As SqlCommand _
     , Optional ByRef Conn As SqlConnection = Nothing _
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As SortedList
-        '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
+        'Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
         Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout, dr As SqlDataReader = Nothing
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Conn IsNot Nothing Then Cmd.Connection = Conn
         ' -2 reads the connection's string once the connection is known; a new one is read below.
         If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
@@ -549,9 +543,8 @@ Public Class MsDbFun
     , Optional ByRef Conn As SqlConnection = Nothing _
     , Optional ByRef Transaction As SqlTransaction = Nothing _
     , Optional ByVal CommandTimeout As Integer = -1) As DataTable
-        '''Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
+        'Timeout (sec). The range of -1 to Int32.MaxValue.  -1 means "use configuration file entry".  0 means "no timeout".
         Dim NewConnFlag As Boolean, ttm As Integer = CommandTimeout
-        If Conn IsNot Nothing Then Cmd.Connection = Conn
         If Conn IsNot Nothing Then Cmd.Connection = Conn
         ' -2 reads the connection's string once the connection is known; a new one is read below.
         If ttm = -2 AndAlso Cmd.Connection IsNot Nothing Then
@@ -620,11 +613,12 @@ Public Class MsDbFun
             '不支持with(Ttablockx)，人多并发时将因为加锁过多急剧变慢
             RowD = GetDbRow("SELECT Max(" & FieldName & ") as Val,count(*) as Cnt " & _
             "FROM " & IncTableName, , Conn, Transaction)
-            Val = RowD("Val") : If RowD("Cnt") = 0 Then
+            Val = RowD("Val")
+            If RowD("Cnt") = 0 Then
                 CheckValFlag = 1
             ElseIf RowD("Cnt") > 1 Then
                 CheckValFlag = 1 : Val = DBNull.Value
-                RowD = GetDbRow("DELETE FROM " & IncTableName, , Conn, Transaction)
+                GetDbRow("DELETE FROM " & IncTableName, , Conn, Transaction)
             End If
         Catch ex As SqlException
             CheckValFlag = 1
@@ -730,11 +724,12 @@ Public Class MsDbFun
             '不支持with(Ttablockx)，人多并发时将因为加锁过多急剧变慢
             RowD = GetDbRow("SELECT Max(" & FieldName & ") as Val,count(*) as Cnt " & _
             "FROM " & IncTableName & " WHERE " & YearFieldName & "=" & YearVal, , Conn, Transaction)
-            Val = RowD("Val") : If RowD("Cnt") = 0 Then
+            Val = RowD("Val")
+            If RowD("Cnt") = 0 Then
                 CheckValFlag = 1
             ElseIf RowD("Cnt") > 1 Then
                 CheckValFlag = 1 : Val = DBNull.Value
-                RowD = GetDbRow("DELETE FROM " & IncTableName & " WHERE " & YearFieldName & "=" & YearVal, , Conn, Transaction)
+                GetDbRow("DELETE FROM " & IncTableName & " WHERE " & YearFieldName & "=" & YearVal, , Conn, Transaction)
             End If
         Catch ex As SqlException
             CheckValFlag = 1
@@ -953,38 +948,38 @@ Public Class MsDbFun
                     sw.Write("  " & HttpContext.Current.Request.Url.AbsoluteUri)
                 Catch ex As Exception
                 End Try
-                sw.Write(Chr(13) & Chr(10))
+                sw.Write(vbCrLf)
                 If Not LastParams Is Nothing Then
-                    Dim LastSQL_ As String = LastSQL, Param As SqlParameter
-                    sw.Write("--[Parameter Count:" & LastParams.Count & "]" & Chr(13) & Chr(10))
+                    Dim SQL As String = LastSQL, Param As SqlParameter
+                    sw.Write("--[Parameter Count:" & LastParams.Count & "]" & vbCrLf)
                     For Each Param In LastParams
                         Try
                             If IsDBNull(Param.Value) Then
-                                LastSQL_ = LastSQL_.Replace(Param.ParameterName, "NULL")
-                                sw.Write("--" & Param.ParameterName & "=NULL" & Chr(13) & Chr(10))
+                                SQL = SQL.Replace(Param.ParameterName, "NULL")
+                                sw.Write("--" & Param.ParameterName & "=NULL" & vbCrLf)
                             Else
                                 Select Case Param.DbType
                                     Case DbType.AnsiString, DbType.Date, DbType.DateTime, DbType.Guid, _
                                         DbType.String, DbType.AnsiStringFixedLength, DbType.StringFixedLength
-                                        LastSQL_ = LastSQL_.Replace(Param.ParameterName, CStr("'" & Param.Value & "'"))
-                                        sw.Write("--" & Param.ParameterName & "=" & "'" & Param.Value & "'" & Chr(13) & Chr(10))
+                                        SQL = SQL.Replace(Param.ParameterName, "'" & Param.Value & "'")
+                                        sw.Write("--" & Param.ParameterName & "=" & "'" & Param.Value & "'" & vbCrLf)
                                     Case Else
-                                        LastSQL_ = LastSQL_.Replace(Param.ParameterName, CStr(Param.Value))
-                                        sw.Write("--" & Param.ParameterName & "=" & Param.Value & Chr(13) & Chr(10))
+                                        SQL = SQL.Replace(Param.ParameterName, CStr(Param.Value))
+                                        sw.Write("--" & Param.ParameterName & "=" & Param.Value & vbCrLf)
                                 End Select
                             End If
                         Catch ex As Exception
                         End Try
                     Next 'for
-                    sw.Write(LastSQL_)
+                    sw.Write(SQL)
                 Else
                     sw.Write(LastSQL)
                 End If
                 If Not Msg = Nothing Then
-                    sw.Write(Chr(13) & Chr(10) & "---Message---" & Chr(13) & Chr(10))
+                    sw.Write(vbCrLf & "---Message---" & vbCrLf)
                     sw.Write(Msg)
                 End If
-                sw.Write(Chr(13) & Chr(10) & "-------------------------------------------------------------------------------" & Chr(13) & Chr(10))
+                sw.Write(vbCrLf & "-------------------------------------------------------------------------------" & vbCrLf)
                 sw.Close()
             Catch ex As Exception
             End Try
