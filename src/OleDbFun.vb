@@ -152,7 +152,7 @@ Public Class OleDbFun
         Dim Cmd As OleDbCommand = Nothing
         Try
             If Not DbStopFlag Then
-                If CBool(Conn.State <> ConnectionState.Open) Then
+                If Conn.State <> ConnectionState.Open Then
                     Conn.Open()
                 End If
                 Cmd = New OleDbCommand(SQL, Conn, Transaction)
@@ -197,7 +197,7 @@ Public Class OleDbFun
         Dim Cmd As OleDbCommand = Nothing
         Try
             If Not DbStopFlag Then
-                If CBool(Conn.State <> ConnectionState.Open) Then
+                If Conn.State <> ConnectionState.Open Then
                     Conn.Open()
                 End If
                 Cmd = New OleDbCommand(SQL, Conn, Transaction)
@@ -245,7 +245,7 @@ Public Class OleDbFun
         Dim Cmd As OleDbCommand = Nothing, rs As OleDbDataReader = Nothing
         Try
             If Not DbStopFlag Then
-                If CBool(Conn.State <> ConnectionState.Open) Then
+                If Conn.State <> ConnectionState.Open Then
                     Conn.Open()
                 End If
                 Cmd = New OleDbCommand(SQL, Conn, Transaction)
@@ -334,7 +334,6 @@ Public Class OleDbFun
     Public Shared Function GetDbExec(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As Integer
         Dim nCommandTimeout As Integer = CommandTimeout
         If Not Conn Is Nothing Then Cmd.Connection = Conn
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         '-2在连接确定后取连接字符串的设定,新建的连接在下面取
         If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
             nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
@@ -364,7 +363,7 @@ Public Class OleDbFun
 
         Try
             If Not DbStopFlag Then
-                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                If Cmd.Connection.State <> ConnectionState.Open Then
                     Cmd.Connection.Open()
                 End If
                 GetDbExec = Cmd.ExecuteNonQuery
@@ -378,7 +377,6 @@ Public Class OleDbFun
     Public Shared Function GetDbVal(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As Object
         Dim nCommandTimeout As Integer = CommandTimeout
         If Not Conn Is Nothing Then Cmd.Connection = Conn
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         '-2在连接确定后取连接字符串的设定,新建的连接在下面取
         If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
             nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
@@ -408,7 +406,7 @@ Public Class OleDbFun
 
         Try
             If Not DbStopFlag Then
-                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                If Cmd.Connection.State <> ConnectionState.Open Then
                     Cmd.Connection.Open()
                 End If
                 GetDbVal = Cmd.ExecuteScalar
@@ -421,7 +419,6 @@ Public Class OleDbFun
     End Function
     Public Shared Function GetDbRow(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As SortedList
         Dim nCommandTimeout As Integer = CommandTimeout
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         If Not Conn Is Nothing Then Cmd.Connection = Conn
         '-2在连接确定后取连接字符串的设定,新建的连接在下面取
         If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
@@ -454,7 +451,7 @@ Public Class OleDbFun
         Dim rs As OleDbDataReader = Nothing
         Try
             If Not DbStopFlag Then
-                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                If Cmd.Connection.State <> ConnectionState.Open Then
                     Cmd.Connection.Open()
                 End If
                 rs = Cmd.ExecuteReader
@@ -488,7 +485,6 @@ Public Class OleDbFun
     Public Shared Function GetDbTable(ByVal Cmd As OleDbCommand, Optional ByRef Conn As OleDbConnection = Nothing, Optional ByRef Transaction As OleDbTransaction = Nothing, Optional ByVal CommandTimeout As Integer = -1) As DataTable
         Dim nCommandTimeout As Integer = CommandTimeout
         If Not Conn Is Nothing Then Cmd.Connection = Conn
-        If Not Conn Is Nothing Then Cmd.Connection = Conn
         '-2在连接确定后取连接字符串的设定,新建的连接在下面取
         If nCommandTimeout = -2 AndAlso Cmd.Connection IsNot Nothing Then
             nCommandTimeout = DbFun.GetCmdTimeOut(Cmd.Connection.ConnectionString)
@@ -518,7 +514,7 @@ Public Class OleDbFun
 
         Try
             If Not DbStopFlag Then
-                If CBool(Cmd.Connection.State <> ConnectionState.Open) Then
+                If Cmd.Connection.State <> ConnectionState.Open Then
                     Cmd.Connection.Open()
                 End If
                 Dim da As OleDbDataAdapter = New OleDbDataAdapter
@@ -543,28 +539,28 @@ Public Class OleDbFun
         Dim RowVal As SortedList
         Dim ret As Object
         Dim ret2 As Object
-        Dim ProcStep2 As Integer = 0   '处理步骤：0已有记录，1需新增记录，2新建记录表出错
+        Dim ProcStep As Integer = 0   '处理步骤：0已有记录，1需新增记录，2新建记录表出错
         Try
             RowVal = GetDbRow("SELECT Max(" & FieldName & ") as Val,count(*) as Cnt FROM " & TableName & "_" & FieldName & "_Inc", Nothing, Conn, Transaction)
             ret = RowVal("Val")
 
             If RowVal("Cnt") = 0 Then
-                ProcStep2 = 1
+                ProcStep = 1
             ElseIf RowVal("Cnt") > 1 Then
                 '数据重复处理
-                ProcStep2 = 1
+                ProcStep = 1
                 ret = DBNull.Value
                 GetDbRow("DELETE FROM " & TableName & "_" & FieldName & "_Inc", Nothing, Conn, Transaction)
             End If
         Catch ex As OleDbException
-            ProcStep2 = 1
+            ProcStep = 1
             If ex.Errors(0).NativeError = 208 Then
                 '新建Inc记录表
                 Try
                     GetDbVal("CREATE TABLE " & TableName & "_" & FieldName & "_Inc (" & FieldName & " int) ")
                 Catch ex3 As Exception
                     '新建记录表出错
-                    ProcStep2 = 2
+                    ProcStep = 2
                 End Try
             End If
             ret = DBNull.Value
@@ -576,7 +572,7 @@ Public Class OleDbFun
                 GetDbVal("UPDATE " & TableName & "_" & FieldName & "_Inc SET " & FieldName & "=NULL ", Nothing, Conn, Transaction)
             Catch ex4 As Exception
                 If IsNewConn Then CloseConn(Conn)
-                GetDbTableInc = ProcStep2 * -1 - 2
+                GetDbTableInc = ProcStep * -1 - 2
                 Exit Function
             End Try
             If IsNewConn Then CloseConn(Conn)
@@ -603,9 +599,9 @@ Public Class OleDbFun
         If GetDbTableInc < InitVal Then GetDbTableInc = InitVal
 
         '更新Inc表(注意处理多次运行的问题）
-        If ProcStep2 = 1 Then
+        If ProcStep = 1 Then
             GetDbVal("INSERT " & TableName & "_" & FieldName & "_Inc (" & FieldName & ") VALUES (" & GetDbTableInc & ")", Nothing, Conn, Transaction)
-        ElseIf ProcStep2 = 0 Then
+        ElseIf ProcStep = 0 Then
             If ReSetFlag AndAlso Not IsDBNull(ret) Then
                 Try
                     ret2 = GetDbVal("SELECT Max(" & FieldName & ") FROM " & TableName & "_" & FieldName & "_Inc", Nothing, Conn, Transaction)
@@ -639,28 +635,28 @@ Public Class OleDbFun
         Dim RowVal As SortedList
         Dim ret As Object
         Dim ret2 As Object
-        Dim ProcStep2 As Integer = 0   '处理步骤：0已有记录，1需新增记录，2新建记录表出错
+        Dim ProcStep As Integer = 0   '处理步骤：0已有记录，1需新增记录，2新建记录表出错
         Try
             RowVal = GetDbRow("SELECT Max(" & FieldName & ") as Val,count(*) as Cnt FROM " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc WHERE " & YearFieldName & "=" & YearVal, Nothing, Conn, Transaction)
             ret = RowVal("Val")
 
             If RowVal("Cnt") = 0 Then
-                ProcStep2 = 1
+                ProcStep = 1
             ElseIf RowVal("Cnt") > 1 Then
                 '数据重复处理
-                ProcStep2 = 1
+                ProcStep = 1
                 ret = DBNull.Value
                 GetDbRow("DELETE FROM " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc WHERE " & YearFieldName & "=" & YearVal, Nothing, Conn, Transaction)
             End If
         Catch ex As OleDbException
-            ProcStep2 = 1
+            ProcStep = 1
             If ex.Errors(0).NativeError = 208 Then
                 '新建Inc记录表
                 Try
                     GetDbVal("CREATE TABLE " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc (" & YearFieldName & " smallint," & FieldName & " int) ")
                 Catch ex3 As Exception
                     '新建记录表出错
-                    ProcStep2 = 2
+                    ProcStep = 2
                 End Try
             End If
             ret = DBNull.Value
@@ -672,7 +668,7 @@ Public Class OleDbFun
                 GetDbVal("UPDATE " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc SET " & FieldName & "=NULL WHERE " & YearFieldName & "=" & YearVal, Nothing, Conn, Transaction)
             Catch ex4 As Exception
                 If IsNewConn Then CloseConn(Conn)
-                GetDbTableYearInc = ProcStep2 * -1 - 2
+                GetDbTableYearInc = ProcStep * -1 - 2
                 Exit Function
             End Try
             If IsNewConn Then CloseConn(Conn)
@@ -699,15 +695,15 @@ Public Class OleDbFun
         If GetDbTableYearInc < InitVal Then GetDbTableYearInc = InitVal
 
         '更新Inc表(注意处理多次运行的问题）
-        If ProcStep2 <> 0 Then
+        If ProcStep <> 0 Then
             Try
                 RowVal = GetDbRow("SELECT Max(" & FieldName & ") as Val,count(*) as Cnt FROM " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc WHERE " & YearFieldName & "=" & YearVal, Nothing, Conn, Transaction)
             Catch ex5 As Exception
                 RowVal = Nothing
             End Try
-            If RowVal IsNot Nothing AndAlso Not IsDBNull(RowVal("Val")) AndAlso Not IsDBNull(RowVal("Cnt")) AndAlso CBool(RowVal("Cnt") > 0) Then
+            If RowVal IsNot Nothing AndAlso Not IsDBNull(RowVal("Val")) AndAlso Not IsDBNull(RowVal("Cnt")) AndAlso RowVal("Cnt") > 0 Then
                 GetDbTableYearInc = GetDbTableYearInc(TableName, YearFieldName, YearVal, FieldName, InitVal, False, Conn, Transaction)
-            ElseIf ProcStep2 = 1 Then
+            ElseIf ProcStep = 1 Then
                 Try
                     GetDbVal("INSERT " & TableName & "_" & YearFieldName & "_" & FieldName & "_Inc (" & YearFieldName & "," & FieldName & ") VALUES (" & YearVal & "," & GetDbTableYearInc & ")", Nothing, Conn, Transaction)
                 Catch ex4 As Exception
