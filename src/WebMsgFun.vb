@@ -70,16 +70,14 @@ Public Class WebMsgFun
                 Dim iMsgCount As Integer = msgQueue.Count
                 sb.Append("<script language='javascript'>")
 
-                ' Runs exactly Count times. Decrement returns the new value and iMsgCount + 1 is
-                ' the old one, so for two messages the test sees 2, 1, 0.
-                Do While Math.Max(System.Threading.Interlocked.Decrement(iMsgCount), iMsgCount + 1) > 0
+                For iMsg As Integer = 1 To iMsgCount
                     Dim s As String = CStr(msgQueue.Dequeue())
                     ' 避免訊息中帶有特殊符號而導致 javascript 錯誤
                     ' 所以先將特殊字元進行轉換
 
                     s = s.Replace("\", "\\").Replace(vbCrLf, "\n").Replace("""", "\""").Replace("'", "\'").Replace("<", "\u003C").Replace(">", "\u003E")
                     sb.Append("alert( """ + s + """ );")
-                Loop
+                Next
                 sb.Append("</script>")
 
 

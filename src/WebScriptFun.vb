@@ -104,8 +104,7 @@ Public Class WebScriptFun
             If VBcode IsNot Nothing Then
                 Dim sb As StringBuilder = New StringBuilder()
                 Dim iScriptCount As Integer = VBcode.Count
-                ' Same counting loop as WebMsgFun: it runs exactly Count times.
-                Do While Math.Max(System.Threading.Interlocked.Decrement(iScriptCount), iScriptCount + 1) > 0
+                For iScript As Integer = 1 To iScriptCount
                     Dim s As String = CType(VBcode.Dequeue(), String)
                     ' Prefixes are case-sensitive, so "JS:" is not recognised.
                     If s.StartsWith("js:") Then
@@ -116,7 +115,7 @@ Public Class WebScriptFun
                         ' Text without a prefix is written as is, not wrapped in a script tag.
                         sb.Append(s)
                     End If
-                Loop
+                Next
                 s_executingPages.Remove(HttpContext.Current.Handler)
                 HttpContext.Current.Response.Write(sb.ToString())
             End If
