@@ -69,7 +69,7 @@ Public Class WebDateFun
     ''' </summary>
     Public Shared Function StrToDate(ByVal parDate As String, Optional ByVal Day As Integer = 0) As String
         Dim ChkDate, b() As String
-        Dim c, m, And_parDay, DefMon, DefMonth, DefYear As Integer
+        Dim c, m, MaxDay, DefMon, ChkNum, DefYear As Integer
         Dim StrOK As String
         Try
             If parDate <> "" Or Day < 0 Then
@@ -106,9 +106,9 @@ Public Class WebDateFun
                     ' digit ("305" gives year 30, month 5). Missing parts come from the
                     ' session or from today.
                     Case 0, 1, 2, 3
-                        DefMonth = 0
-                        If ChkDate.Length > 0 Then DefMonth = ChkDate
-                        If (DefMonth > 12) Or (DefMonth = 0) Then
+                        ChkNum = 0
+                        If ChkDate.Length > 0 Then ChkNum = ChkDate
+                        If (ChkNum > 12) Or (ChkNum = 0) Then
                             If Session_Month <> Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Month)) Then
                                 Try
                                     DefMon = HttpContext.Current.Session(Session_Month)
@@ -119,21 +119,21 @@ Public Class WebDateFun
                             Else
                                 DefMon = Date.Now.Month
                             End If
-                            If DefMonth > 31 Then
-                                If DefMonth >= 300 Then
-                                    DefMon = DefMonth Mod 10
-                                    DefYear = (DefMonth - DefMon) / 10
+                            If ChkNum > 31 Then
+                                If ChkNum >= 300 Then
+                                    DefMon = ChkNum Mod 10
+                                    DefYear = (ChkNum - DefMon) / 10
                                 Else
-                                    DefYear = DefMonth
+                                    DefYear = ChkNum
                                 End If
                             Else
-                                If ChkDate.Length > 0 AndAlso Day >= 0 Then Day = DefMonth
+                                If ChkDate.Length > 0 AndAlso Day >= 0 Then Day = ChkNum
 
                                 If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Year)) Then
                                     Try
                                         DefYear = HttpContext.Current.Session(Session_Year)
                                         If DefYear <= 0 Then DefYear = Date.Now.Year
-                                        If DefMonth <= 0 And Day = 0 Then
+                                        If ChkNum <= 0 And Day = 0 Then
                                             ' This comparison treats the session year as ROC.
                                             ' For an empty entry in a past month, the day
                                             ' becomes month end.
@@ -148,7 +148,7 @@ Public Class WebDateFun
 
                             End If
                         Else
-                            DefMon = DefMonth
+                            DefMon = ChkNum
                             If Not Session_Year = Nothing AndAlso Not IsNothing(HttpContext.Current?.Session?(Session_Year)) Then
                                 Try
                                     DefYear = HttpContext.Current.Session(Session_Year)
@@ -236,8 +236,8 @@ Public Class WebDateFun
                 If Day <= 0 Then If DefYear < Date.Now.Year OrElse (DefYear = Date.Now.Year AndAlso DefMon < Date.Now.Month) Then Day = 31 Else If DefYear > Date.Now.Year OrElse (DefYear = Date.Now.Year AndAlso DefMon > Date.Now.Month) Then Day = 1 Else Day = Date.Now.Day
                 ' Caps the day at the month's length, so 2024/02/31 becomes 2024/02/29.
                 If Day > 28 Then
-                    And_parDay = DateTime.DaysInMonth(DefYear, DefMon)
-                    If Day > And_parDay Then Day = And_parDay
+                    MaxDay = DateTime.DaysInMonth(DefYear, DefMon)
+                    If Day > MaxDay Then Day = MaxDay
                 End If
                 StrOK = Right("0000" & DefYear, 4) + "/" + Right("0" & DefMon, 2) + "/" + Right("0" & Day, 2)
                 If IsDate(StrOK) Then Return StrOK
@@ -286,7 +286,7 @@ Public Class WebDateFun
     ''' for both leaves the culture untouched.
     ''' </summary>
     Public Shared Function SetDateTimeForamt(Optional ByVal DateFormat As String = "yyyy/MM/dd", Optional ByVal TimeFormat As String = "HH:mm:ss") As String
-        Dim DateFormatt As String = System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.ShortDatePattern + ";" + System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.LongTimePattern
+        Dim OldFormat As String = System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.ShortDatePattern + ";" + System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.LongTimePattern
         If Not (DateFormat Is Nothing) OrElse Not (TimeFormat Is Nothing) Then
             If System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.IsReadOnly Then
                 ' A read-only format cannot be changed, so the whole thread culture is
@@ -297,7 +297,7 @@ Public Class WebDateFun
             If Not (DateFormat Is Nothing) Then System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.ShortDatePattern = DateFormat
             If Not (TimeFormat Is Nothing) Then System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.LongTimePattern = TimeFormat
         End If
-        Return DateFormatt
+        Return OldFormat
     End Function
 
 End Class
